@@ -19,7 +19,7 @@ Partial Class EMR_GrowthChart
         Dim strTable As String
 
         Try
-            Dim obj As New Cylaza.Mediware.CAS.Domain.GrowthChartBLL()
+            Dim obj As New Cylaza.Sysatro.CAS.Domain.GrowthChartBLL()
 
             Dim PtDOB As New DataTable
 

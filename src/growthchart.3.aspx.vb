@@ -375,7 +375,8 @@ Partial Public Class EMR_GrowthChart
             Else
                 strCat = strCat & BuildPercentile90.ToString()
             End If
-            ' For IN this builder was never filled, so appending it adds nothing.
+            ' For IN these builders were never filled, so appending them adds nothing.
+            strCat = strCat & BuildPercentile85.ToString()
             strCat = strCat & BuildPercentile97.ToString()
             strCat = strCat & BuildPatientachieved.ToString()
 

@@ -1,0 +1,4 @@
+Namespace Cylaza.Sysatro.CAS.Domain
+    Public Class OpConsultDto
+    End Class
+End Namespace

@@ -14,8 +14,9 @@ Public Class TestData
     Shared Sub New()
         Execute("DELETE FROM patients WHERE pt_no LIKE 'T-%'; DELETE FROM doctors WHERE docode LIKE 'T-%';
             INSERT INTO hospital SELECT 'Test Clinic', '1 Main Road', '555-0100', 'desk@example.org' WHERE NOT EXISTS (SELECT 1 FROM hospital);
-            INSERT INTO departments (departmentname) VALUES ('Paediatrics');
-            INSERT INTO doctors VALUES ('T-D1', 'Asha Rao', 'Dr.', 'MD', lastval()), ('T-D2', 'Vikram Sen', 'Dr.', 'DCH', lastval());
+            INSERT INTO departments (departmentname) SELECT 'Paediatrics' WHERE NOT EXISTS (SELECT 1 FROM departments WHERE departmentname = 'Paediatrics');
+            INSERT INTO doctors SELECT code, name, 'Dr.', degree, dept_id FROM departments,
+                (VALUES ('T-D1', 'Asha Rao', 'MD'), ('T-D2', 'Vikram Sen', 'DCH')) AS d (code, name, degree) WHERE departmentname = 'Paediatrics' LIMIT 2;
             INSERT INTO doctor_settings VALUES ('T-D2', 'Consultant');
             INSERT INTO patients (pt_no, ptc_title, ptc_ptname, ptc_sex, ptd_dob, ptd_date) VALUES
                 ('T-BOY', 'Mr', 'ravi kumar', 'M', '2010-03-15', '2015-06-01'), ('T-GIRL', 'Ms', 'mira', 'F', '2024-01-30', '2024-02-01'),

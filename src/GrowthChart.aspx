@@ -32,7 +32,7 @@
                 type: 'POST', url: 'GrowthChart.aspx/DrawGrowthChart', contentType: 'application/json; charset=utf-8', dataType: 'json',
                 data: JSON.stringify({ ChartType: $(this).data('chart'), PtNo: pt[0], PtSex: pt[1], Type: '<%= HttpUtility.JavaScriptStringEncode(Request("Type")) %>' }),
                 success: function (r) {
-                    if (r.d) new FusionCharts({ type: 'mscombidy2d', renderAt: area, width: '100%', height: '600', dataFormat: 'xml', dataSource: r.d }).render();
+                    if (r.d) new FusionCharts({ type: 'mscombi2d', renderAt: area, width: '100%', height: '600', dataFormat: 'xml', dataSource: r.d }).render();
                 }
             });
         });

@@ -25,7 +25,8 @@ Public Class TestData
             INSERT INTO visits VALUES ('T-BOY', '2015-06-10', 110, 19, NULL), ('T-BOY', '2016-01-20', 116, 21, NULL),
                 ('T-BOY', '2016-09-01', 118, 22, NULL), ('T-BOY', '2025-05-05', 208, 123, NULL),
                 ('T-GIRL', '2024-03-12', 55, 4.5, 37), ('T-GIRL', '2024-07-10', 63, 6.8, 41), ('T-GIRL', '2024-07-25', 64, 7, 42),
-                ('T-GIRL', '2026-01-15', 86, 12, 47), ('T-10Y', current_date - 30, 140, 33, NULL);")
+                ('T-GIRL', '2026-01-15', 86, 12, 47), ('T-10Y', current_date - 30, 140, 33, NULL),
+                ('T-1Y', current_date - 35, 75, 9, 45);")
     End Sub
 
     ''' <summary>Runs the SQL and returns the first value it selects, if any.</summary>

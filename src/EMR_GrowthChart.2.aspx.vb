@@ -493,7 +493,7 @@ Partial Public Class EMR_GrowthChart
             sStyleDefinition += "</application>"
             sStyleDefinition += "</styles>"
             sOutput += sStyleDefinition
-            sOutput += "</graph>'"
+            sOutput += "</graph>"
             DrawGC36Weight_IN = sOutput
         Catch ex As Exception
             ' The failure is logged with the method name and request URL, and the caller gets an

@@ -45,8 +45,8 @@ Partial Class EMR_GrowthChart
                     ' Val(Format(Val(x), "00#")) rounds to a whole number. For example, 72.6
                     ' becomes "073" and then 73. A blank or non-numeric height or weight becomes
                     ' 0, which later steps treat as no reading.
-                    dr.Item("RoundHtVal") = Val(Format(Val(dr("height")), "00#"))
-                    dr.Item("RoundWtVal") = Val(Format(Val(dr("weight")), "00#"))
+                    dr.Item("RoundHtVal") = Val(Format(Val(dr("height").ToString()), "00#"))
+                    dr.Item("RoundWtVal") = Val(Format(Val(dr("weight").ToString()), "00#"))
                 Next
             End If
 
@@ -216,8 +216,8 @@ Partial Class EMR_GrowthChart
                 sbXGCCurCM.AppendLine("<dataset seriesName='' renderAs='Line' color='" & SexCoolorCode & "' showValues='0' parentYAxis='S' anchorBorderColor='" & SexCoolorCode & "' anchorRadius='2' anchorBorderThickness='2'>")
             End If
 
-            sbM1C.AppendLine("<dataset seriesName='' renderAs='Line' color='" & SexCoolorCode & "' showValues='0' parentYAxis='S' anchorBorderColor='" & SexCoolorCode & "' anchorRadius='2' anchorBorderThickness='2'>>")
-            sbM5C.AppendLine("<dataset seriesName='' renderAs='Line' color='" & SexCoolorCode & "' showValues='0' parentYAxis='S' anchorBorderColor='" & SexCoolorCode & "' anchorRadius='2' anchorBorderThickness='2'>>")
+            sbM1C.AppendLine("<dataset seriesName='' renderAs='Line' color='" & SexCoolorCode & "' showValues='0' parentYAxis='S' anchorBorderColor='" & SexCoolorCode & "' anchorRadius='2' anchorBorderThickness='2'>")
+            sbM5C.AppendLine("<dataset seriesName='' renderAs='Line' color='" & SexCoolorCode & "' showValues='0' parentYAxis='S' anchorBorderColor='" & SexCoolorCode & "' anchorRadius='2' anchorBorderThickness='2'>")
             If Type <> "" AndAlso Type = "US" Then
                 sbM10C.AppendLine("<dataset seriesName='' renderAs='Line' color='" & SexCoolorCode & "' showValues='0' parentYAxis='S' anchorBorderColor='" & SexCoolorCode & "' anchorRadius='2' anchorBorderThickness='2'>")
             End If
@@ -271,10 +271,10 @@ Partial Class EMR_GrowthChart
                             If String.IsNullOrEmpty(drLength("GCC_P1")) = False Then
                                 sbXGCCurCM.AppendLine("<set value='" & Val(drLength("GCC_P1")) & "' />")
                             Else
-                                sbXGCCurCM.AppendLine("<set value=""' />")
+                                sbXGCCurCM.AppendLine("<set value='' />")
                             End If
                         Else
-                            sbXGCCurCM.AppendLine("<set value=""' />")
+                            sbXGCCurCM.AppendLine("<set value='' />")
                         End If
 
                     End If
@@ -283,20 +283,20 @@ Partial Class EMR_GrowthChart
                         If String.IsNullOrEmpty(drLength("P3")) = False Then
                             sbM1C.AppendLine("<set value='" & Val(drLength("P3")) & "' />")
                         Else
-                            sbM1C.AppendLine("<set value=""' />")
+                            sbM1C.AppendLine("<set value='' />")
                         End If
                     Else
-                        sbM1C.AppendLine("<set value=""' />")
+                        sbM1C.AppendLine("<set value='' />")
                     End If
 
                     If IsDBNull(drLength("P5")) = False Then
                         If String.IsNullOrEmpty(drLength("P5")) = False Then
                             sbM5C.AppendLine("<set value='" & Val(drLength("P5")) & "' />")
                         Else
-                            sbM5C.AppendLine("<set value=""' />")
+                            sbM5C.AppendLine("<set value='' />")
                         End If
                     Else
-                        sbM5C.AppendLine("<set value=""' />")
+                        sbM5C.AppendLine("<set value='' />")
                     End If
 
                     If Type <> "" AndAlso Type = "US" Then
@@ -305,10 +305,10 @@ Partial Class EMR_GrowthChart
                             If String.IsNullOrEmpty(drLength("P10")) = False Then
                                 sbM10C.AppendLine("<set value='" & Val(drLength("P10")) & "' />")
                             Else
-                                sbM10C.AppendLine("<set value=""' />")
+                                sbM10C.AppendLine("<set value='' />")
                             End If
                         Else
-                            sbM10C.AppendLine("<set value=""' />")
+                            sbM10C.AppendLine("<set value='' />")
                         End If
 
                     End If
@@ -319,10 +319,10 @@ Partial Class EMR_GrowthChart
                             If String.IsNullOrEmpty(drLength("GCC_P15")) = False Then
                                 sbXGCCurM85.AppendLine("<set value='" & Val(drLength("GCC_P15")) & "' />")
                             Else
-                                sbXGCCurM85.AppendLine("<set value=""' />")
+                                sbXGCCurM85.AppendLine("<set value='' />")
                             End If
                         Else
-                            sbXGCCurM85.AppendLine("<set value=""' />")
+                            sbXGCCurM85.AppendLine("<set value='' />")
                         End If
 
                     End If
@@ -332,30 +332,30 @@ Partial Class EMR_GrowthChart
                         If String.IsNullOrEmpty(drLength("P25")) = False Then
                             sbM25C.AppendLine("<set value='" & Val(drLength("P25")) & "' />")
                         Else
-                            sbM25C.AppendLine("<set value=""' />")
+                            sbM25C.AppendLine("<set value='' />")
                         End If
                     Else
-                        sbM25C.AppendLine("<set value=""' />")
+                        sbM25C.AppendLine("<set value='' />")
                     End If
                     If IsDBNull(drLength("P50")) = False Then
 
                         If String.IsNullOrEmpty(drLength("P50")) = False Then
                             sbM50C.AppendLine("<set value='" & Val(drLength("P50")) & "' />")
                         Else
-                            sbM50C.AppendLine("<set value=""' />")
+                            sbM50C.AppendLine("<set value='' />")
                         End If
                     Else
-                        sbM50C.AppendLine("<set value=""' />")
+                        sbM50C.AppendLine("<set value='' />")
                     End If
 
                     If IsDBNull(drLength("P75")) = False Then
                         If String.IsNullOrEmpty(drLength("P75")) = False Then
                             sbM75C.AppendLine("<set value='" & Val(drLength("P75")) & "' />")
                         Else
-                            sbM75C.AppendLine("<set value=""' />")
+                            sbM75C.AppendLine("<set value='' />")
                         End If
                     Else
-                        sbM75C.AppendLine("<set value=""' />")
+                        sbM75C.AppendLine("<set value='' />")
                     End If
 
                     If Type <> "" AndAlso Type = "IN" Then
@@ -364,10 +364,10 @@ Partial Class EMR_GrowthChart
                             If String.IsNullOrEmpty(drLength("GCC_P85")) = False Then
                                 sbXGCCurF15.AppendLine("<set value='" & Val(drLength("GCC_P85")) & "' />")
                             Else
-                                sbXGCCurF15.AppendLine("<set value=""' />")
+                                sbXGCCurF15.AppendLine("<set value='' />")
                             End If
                         Else
-                            sbXGCCurF15.AppendLine("<set value=""' />")
+                            sbXGCCurF15.AppendLine("<set value='' />")
                         End If
 
                     End If
@@ -378,10 +378,10 @@ Partial Class EMR_GrowthChart
                             If String.IsNullOrEmpty(drLength("P90")) = False Then
                                 sbM90C.AppendLine("<set value='" & Val(drLength("P90")) & "' />")
                             Else
-                                sbM90C.AppendLine("<set value=""' />")
+                                sbM90C.AppendLine("<set value='' />")
                             End If
                         Else
-                            sbM90C.AppendLine("<set value=""' />")
+                            sbM90C.AppendLine("<set value='' />")
                         End If
 
                     End If
@@ -390,20 +390,20 @@ Partial Class EMR_GrowthChart
                         If String.IsNullOrEmpty(drLength("P95")) = False Then
                             sbM95C.AppendLine("<set value='" & Val(drLength("P95")) & "' />")
                         Else
-                            sbM95C.AppendLine("<set value=""' />")
+                            sbM95C.AppendLine("<set value='' />")
                         End If
                     Else
-                        sbM95C.AppendLine("<set value=""' />")
+                        sbM95C.AppendLine("<set value='' />")
                     End If
 
                     If IsDBNull(drLength("P97")) = False Then
                         If String.IsNullOrEmpty(drLength("P97")) = False Then
                             sbM97C.AppendLine("<set value='" & Val(drLength("P97")) & "' />")
                         Else
-                            sbM97C.AppendLine("<set value=""' />")
+                            sbM97C.AppendLine("<set value='' />")
                         End If
                     Else
-                        sbM97C.AppendLine("<set value=""' />")
+                        sbM97C.AppendLine("<set value='' />")
                     End If
 
                     If Type <> "" AndAlso Type = "IN" Then
@@ -412,10 +412,10 @@ Partial Class EMR_GrowthChart
                             If String.IsNullOrEmpty(drLength("GCC_P99")) = False Then
                                 sbXGCCurF85.AppendLine("<set value='" & Val(drLength("GCC_P99")) & "' />")
                             Else
-                                sbXGCCurF85.AppendLine("<set value=""' />")
+                                sbXGCCurF85.AppendLine("<set value='' />")
                             End If
                         Else
-                            sbXGCCurF85.AppendLine("<set value=""' />")
+                            sbXGCCurF85.AppendLine("<set value='' />")
                         End If
 
                     End If
@@ -533,7 +533,7 @@ Partial Class EMR_GrowthChart
             styles = styles & "</application>"
             styles = styles & "</styles>"
             html1 = html1 & styles
-            html1 = html1 & "</graph>'"
+            html1 = html1 & "</graph>"
             html = html1
         Catch ex As Exception
             ' Any failure is logged with the method name and request URL, and the caller receives

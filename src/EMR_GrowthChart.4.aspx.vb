@@ -242,7 +242,7 @@ Partial Class EMR_GrowthChart
 
             strXML = strXML & LineStyle
 
-            strXML = strXML & "</graph>'"
+            strXML = strXML & "</graph>"
             Return strXML
         Catch ex As Exception
             objGenFunction.AddToLogFile("Method : " & GetCurrentMethod.Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl, ex, "", "")

@@ -224,23 +224,31 @@ Partial Class EMR_GrowthChart
                     'set4
                     set4.AppendLine("<set value='" & Val(drRw("P50")) & "' />")
 
-                    ' Blank percentile cells add no point, so these series can have fewer points
-                    ' than there are categories.
+                    ' A blank percentile cell in an opened series adds an empty point, so every
+                    ' series keeps one point per category.
                     If drRw("P75").ToString() <> "" Then
                         'set5
                         set5.AppendLine("<set value='" & Val(drRw("P75").ToString()) & "' />")
+                    ElseIf set5.Length > 0 Then
+                        set5.AppendLine("<set value='' />")
                     End If
                     If drRw("P90").ToString() <> "" Then
                         'set6
                         set6.AppendLine("<set value='" & Val(drRw("P90").ToString()) & "' />")
+                    ElseIf set6.Length > 0 Then
+                        set6.AppendLine("<set value='' />")
                     End If
                     If drRw("P95").ToString() <> "" Then
                         'set7
                         set7.AppendLine("<set value='" & Val(drRw("P95").ToString()) & "' />")
+                    ElseIf set7.Length > 0 Then
+                        set7.AppendLine("<set value='' />")
                     End If
                     If drRw("P97").ToString() <> "" Then
                         'set8
                         set8.AppendLine("<set value='" & Val(drRw("P97").ToString()) & "' />")
+                    ElseIf set8.Length > 0 Then
+                        set8.AppendLine("<set value='' />")
                     End If
 
                     'weight
@@ -320,7 +328,7 @@ Partial Class EMR_GrowthChart
             str2 &= "</styles>"
             sRetWeightGC &= str2
 
-            sRetWeightGC = sRetWeightGC & "</graph>" & Chr(39)
+            sRetWeightGC = sRetWeightGC & "</graph>"
             Return sRetWeightGC
         Catch ex As Exception
             ' HttpContext.Current is read here, so the log step expects to run inside a web

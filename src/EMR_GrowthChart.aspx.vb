@@ -201,75 +201,75 @@ Partial Class EMR_GrowthChart
                     If Not String.IsNullOrEmpty(dr("P3")) Then
                         stbAnchorNegative2.AppendLine("<set value='" & Val(dr("P3")) & "' />")
                     Else
-                        stbAnchorNegative2.AppendLine("<set value=" & """" & "' />")
+                        stbAnchorNegative2.AppendLine("<set value='' />")
                     End If
                 Else
-                    stbAnchorNegative2.AppendLine("<set value=" & """" & "' />")
+                    stbAnchorNegative2.AppendLine("<set value='' />")
                 End If
                 If Not IsDBNull(dr("P10")) Then
                     If Not String.IsNullOrEmpty(dr("P10")) Then
                         stbAnchorNegative1.AppendLine("<set value='" & Val(dr("P10")) & "' />")
                     Else
-                        stbAnchorNegative1.AppendLine("<set value=" & """" & "' />")
+                        stbAnchorNegative1.AppendLine("<set value='' />")
                     End If
                 Else
-                    stbAnchorNegative1.AppendLine("<set value=" & """" & "' />")
+                    stbAnchorNegative1.AppendLine("<set value='' />")
                 End If
                 If Not IsDBNull(dr("P25")) Then
                     If Not String.IsNullOrEmpty(dr("P25")) Then
                         stbAnchorZero.AppendLine("<set value='" & Val(dr("P25")) & "' />")
                     Else
-                        stbAnchorZero.AppendLine("<set value=" & """" & "' />")
+                        stbAnchorZero.AppendLine("<set value='' />")
                     End If
                 Else
-                    stbAnchorZero.AppendLine("<set value=" & """" & "' />")
+                    stbAnchorZero.AppendLine("<set value='' />")
                 End If
                 If Not IsDBNull(dr("P50")) Then
                     If Not String.IsNullOrEmpty(dr("P50")) Then
                         stbAnchorPositive1.AppendLine("<set value='" & Val(dr("P50")) & "' />")
                     Else
-                        stbAnchorPositive1.AppendLine("<set value=" & """" & "' />")
+                        stbAnchorPositive1.AppendLine("<set value='' />")
                     End If
                 Else
-                    stbAnchorPositive1.AppendLine("<set value=" & """" & "' />")
+                    stbAnchorPositive1.AppendLine("<set value='' />")
                 End If
                 If Not IsDBNull(dr("P75")) Then
                     If Not String.IsNullOrEmpty(dr("P75")) Then
                         stbAnchorPositive2.AppendLine("<set value='" & Val(dr("P75")) & "' />")
                     Else
-                        stbAnchorPositive2.AppendLine("<set value=" & """" & "' />")
+                        stbAnchorPositive2.AppendLine("<set value='' />")
                     End If
                 Else
-                    stbAnchorPositive2.AppendLine("<set value=" & """" & "' />")
+                    stbAnchorPositive2.AppendLine("<set value='' />")
                 End If
                 If Not IsDBNull(dr("P90")) Then
                     If Not String.IsNullOrEmpty(dr("P90")) Then
                         stbAnchorPositive3.AppendLine("<set value='" & Val(dr("P90")) & "' />")
                     Else
-                        stbAnchorPositive3.AppendLine("<set value=" & """" & "' />")
+                        stbAnchorPositive3.AppendLine("<set value='' />")
                     End If
                 Else
-                    stbAnchorPositive3.AppendLine("<set value=" & """" & "' />")
+                    stbAnchorPositive3.AppendLine("<set value='' />")
                 End If
                 If Type = "US" Then
                     If Not IsDBNull(dr("P95")) Then
                         If Not String.IsNullOrEmpty(dr("P95")) Then
                             stbAnchorPositive4.AppendLine("<set value='" & Val(dr("P95")) & "' />")
                         Else
-                            stbAnchorPositive4.AppendLine("<set value=" & """" & "' />")
+                            stbAnchorPositive4.AppendLine("<set value='' />")
                         End If
                     Else
-                        stbAnchorPositive4.AppendLine("<set value=" & """" & "' />")
+                        stbAnchorPositive4.AppendLine("<set value='' />")
                     End If
                 End If
                 If Not IsDBNull(dr("P97")) Then
                     If Not String.IsNullOrEmpty(dr("P97")) Then
                         stbAnchorPositive5.AppendLine("<set value='" & Val(dr("P97")) & "' />")
                     Else
-                        stbAnchorPositive5.AppendLine("<set value=" & """" & "' />")
+                        stbAnchorPositive5.AppendLine("<set value='' />")
                     End If
                 Else
-                    stbAnchorPositive5.AppendLine("<set value=" & """" & "' />")
+                    stbAnchorPositive5.AppendLine("<set value='' />")
                 End If
 
                 Dim drResultNew As DataRow
@@ -341,7 +341,7 @@ Partial Class EMR_GrowthChart
             chartStyles += "</application>"
             chartStyles += "</styles>"
             strTable += chartStyles
-            strTable += "</graph>'"
+            strTable += "</graph>"
 
             strGraphCaption = strTable.ToString
 

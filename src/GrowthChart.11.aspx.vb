@@ -36,24 +36,25 @@ Partial Public Class EMR_GrowthChart
             cri.Clear()
             cri.Add("DoCode", "=", Request("doCode"), "")
             DoctorList = DoctorBo.Retrieve(cri)
+            If DoctorList.Count = 0 Then DoctorList.Add(Doctor)
 
             If dt_Ptdetail.Rows.Count > 0 Then
                 genFn.HospitalInformation(LB_SummaryHTML, "")
 
                 'Patient Details
-                LB_SummaryHTML = LB_SummaryHTML.Replace("[PatientID]", CStr(dt_Ptdetail.Rows(0)("PT_NO")))
-                LB_SummaryHTML = LB_SummaryHTML.Replace("[PatientName]", StrConv(CStr(dt_Ptdetail.Rows(0)("PTC_TITLE").ToString().Replace(".", "") & ". ") & dt_Ptdetail.Rows(0)("PTC_PTNAME"), vbProperCase))
+                LB_SummaryHTML = LB_SummaryHTML.Replace("[PatientID]", Server.HtmlEncode(CStr(dt_Ptdetail.Rows(0)("PT_NO"))))
+                LB_SummaryHTML = LB_SummaryHTML.Replace("[PatientName]", Server.HtmlEncode(StrConv(CStr(dt_Ptdetail.Rows(0)("PTC_TITLE").ToString().Replace(".", "") & ". ") & dt_Ptdetail.Rows(0)("PTC_PTNAME"), vbProperCase)))
 
                 If (Not IsDBNull(dt_Ptdetail.Rows(0)("PTC_LOADD1"))) And (Not IsDBNull(dt_Ptdetail.Rows(0)("PTC_LOADD2"))) Then
-                    LB_SummaryHTML = LB_SummaryHTML.Replace("[Address1]", CStr(dt_Ptdetail.Rows(0)("PTC_LOADD1").ToString() & "," & dt_Ptdetail.Rows(0)("PTC_LOADD2").ToString()))
+                    LB_SummaryHTML = LB_SummaryHTML.Replace("[Address1]", Server.HtmlEncode(CStr(dt_Ptdetail.Rows(0)("PTC_LOADD1").ToString() & "," & dt_Ptdetail.Rows(0)("PTC_LOADD2").ToString())))
                 Else
-                    LB_SummaryHTML = LB_SummaryHTML.Replace("[Address1]", CStr(dt_Ptdetail.Rows(0)("PTC_LOADD1").ToString() & dt_Ptdetail.Rows(0)("PTC_LOADD2").ToString()))
+                    LB_SummaryHTML = LB_SummaryHTML.Replace("[Address1]", Server.HtmlEncode(CStr(dt_Ptdetail.Rows(0)("PTC_LOADD1").ToString() & dt_Ptdetail.Rows(0)("PTC_LOADD2").ToString())))
                 End If
 
                 If (Not IsDBNull(dt_Ptdetail.Rows(0)("PTC_LOADD3"))) And (Not IsDBNull(dt_Ptdetail.Rows(0)("PTC_LOADD4"))) Then
-                    LB_SummaryHTML = LB_SummaryHTML.Replace("[Address2]", CStr(dt_Ptdetail.Rows(0)("PTC_LOADD3").ToString() & "," & dt_Ptdetail.Rows(0)("PTC_LOADD4").ToString()))
+                    LB_SummaryHTML = LB_SummaryHTML.Replace("[Address2]", Server.HtmlEncode(CStr(dt_Ptdetail.Rows(0)("PTC_LOADD3").ToString() & "," & dt_Ptdetail.Rows(0)("PTC_LOADD4").ToString())))
                 Else
-                    LB_SummaryHTML = LB_SummaryHTML.Replace("[Address2]", CStr(dt_Ptdetail.Rows(0)("PTC_LOADD3").ToString() & dt_Ptdetail.Rows(0)("PTC_LOADD4").ToString()))
+                    LB_SummaryHTML = LB_SummaryHTML.Replace("[Address2]", Server.HtmlEncode(CStr(dt_Ptdetail.Rows(0)("PTC_LOADD3").ToString() & dt_Ptdetail.Rows(0)("PTC_LOADD4").ToString())))
                 End If
 
                 LB_SummaryHTML = LB_SummaryHTML.Replace("[Sex]", GetGender(dt_Ptdetail.Rows(0)("PTC_SEX")))
@@ -71,31 +72,31 @@ Partial Public Class EMR_GrowthChart
                     LB_SummaryHTML = LB_SummaryHTML.Replace("[DOB]", CDate(dt_Ptdetail.Rows(0)("PTD_DOB")).ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture))
                 End If
 
-                If Request("VisitDate").Trim.Length > 0 Then
+                If Trim(Request("VisitDate")).Length > 0 Then
                     LB_SummaryHTML = LB_SummaryHTML.Replace("[DoVisit]", Server.HtmlEncode(CStr(Request("VisitDate"))))
                 Else
                     LB_SummaryHTML = LB_SummaryHTML.Replace("[DoVisit]", "")
                 End If
 
-                LB_SummaryHTML = LB_SummaryHTML.Replace("[Home]", dt_Ptdetail.Rows(0)("PTC_LOPHONE").ToString())
-                LB_SummaryHTML = LB_SummaryHTML.Replace("[Work]", CStr(dt_Ptdetail.Rows(0)("PT_NO")))
-                LB_SummaryHTML = LB_SummaryHTML.Replace("[Email]", dt_Ptdetail.Rows(0)("PTC_EMAIL").ToString())
-                LB_SummaryHTML = LB_SummaryHTML.Replace("[Mobile]", dt_Ptdetail.Rows(0)("PTC_MOBILE").ToString())
-                LB_SummaryHTML = LB_SummaryHTML.Replace("[DoctorName]", CStr(DoctorList.Item(0).Salutation & " " & DoctorList.Item(0).DocName.ToString()))
+                LB_SummaryHTML = LB_SummaryHTML.Replace("[Home]", Server.HtmlEncode(dt_Ptdetail.Rows(0)("PTC_LOPHONE").ToString()))
+                LB_SummaryHTML = LB_SummaryHTML.Replace("[Work]", Server.HtmlEncode(CStr(dt_Ptdetail.Rows(0)("PT_NO"))))
+                LB_SummaryHTML = LB_SummaryHTML.Replace("[Email]", Server.HtmlEncode(dt_Ptdetail.Rows(0)("PTC_EMAIL").ToString()))
+                LB_SummaryHTML = LB_SummaryHTML.Replace("[Mobile]", Server.HtmlEncode(dt_Ptdetail.Rows(0)("PTC_MOBILE").ToString()))
+                LB_SummaryHTML = LB_SummaryHTML.Replace("[DoctorName]", Server.HtmlEncode(CStr(DoctorList.Item(0).Salutation & " " & DoctorList.Item(0).DocName.ToString())))
                 sGetSetSysDocLbl = objSet.GetDoctorSettings(DoctorList.Item(0).DoCode).DefaultDocLabel
                 If sGetSetSysDocLbl.Length <= 0 Then sGetSetSysDocLbl = "Doctor"
-                LB_SummaryHTML = LB_SummaryHTML.Replace("[Doctor Label]", sGetSetSysDocLbl)
+                LB_SummaryHTML = LB_SummaryHTML.Replace("[Doctor Label]", Server.HtmlEncode(sGetSetSysDocLbl))
 
-                LB_SummaryHTML = LB_SummaryHTML.Replace("[DocQualification]", CStr(DoctorList.Item(0).DocQualification.ToString))
-                LB_SummaryHTML = LB_SummaryHTML.Replace("[Speciality]", CStr(DoctorList.Item(0).DepartmentName.ToString()))
-                LB_SummaryHTML = LB_SummaryHTML.Replace("[SourceOfInromation]", dt_Ptdetail.Rows(0)("SOURCEOFINFORMATION").ToString())
-                LB_SummaryHTML = LB_SummaryHTML.Replace("[Nationality]", dt_Ptdetail.Rows(0)("PTC_NATIONALITY").ToString())
-                LB_SummaryHTML = LB_SummaryHTML.Replace("[Religion]", dt_Ptdetail.Rows(0)("RELIGION").ToString())
-                LB_SummaryHTML = LB_SummaryHTML.Replace("[Region]", dt_Ptdetail.Rows(0)("REGION").ToString())
-                LB_SummaryHTML = LB_SummaryHTML.Replace("[Occupation]", dt_Ptdetail.Rows(0)("OCCUPATION").ToString())
-                LB_SummaryHTML = LB_SummaryHTML.Replace("[MStatus]", dt_Ptdetail.Rows(0)("MARRITALSTATUS").ToString())
-                LB_SummaryHTML = LB_SummaryHTML.Replace("[NextKin]", dt_Ptdetail.Rows(0)("NEXTOFKIN").ToString())
-                LB_SummaryHTML = LB_SummaryHTML.Replace("[Relation]", dt_Ptdetail.Rows(0)("KINRELATION").ToString())
+                LB_SummaryHTML = LB_SummaryHTML.Replace("[DocQualification]", Server.HtmlEncode(CStr(DoctorList.Item(0).DocQualification.ToString)))
+                LB_SummaryHTML = LB_SummaryHTML.Replace("[Speciality]", Server.HtmlEncode(CStr(DoctorList.Item(0).DepartmentName.ToString())))
+                LB_SummaryHTML = LB_SummaryHTML.Replace("[SourceOfInromation]", Server.HtmlEncode(dt_Ptdetail.Rows(0)("SOURCEOFINFORMATION").ToString()))
+                LB_SummaryHTML = LB_SummaryHTML.Replace("[Nationality]", Server.HtmlEncode(dt_Ptdetail.Rows(0)("PTC_NATIONALITY").ToString()))
+                LB_SummaryHTML = LB_SummaryHTML.Replace("[Religion]", Server.HtmlEncode(dt_Ptdetail.Rows(0)("RELIGION").ToString()))
+                LB_SummaryHTML = LB_SummaryHTML.Replace("[Region]", Server.HtmlEncode(dt_Ptdetail.Rows(0)("REGION").ToString()))
+                LB_SummaryHTML = LB_SummaryHTML.Replace("[Occupation]", Server.HtmlEncode(dt_Ptdetail.Rows(0)("OCCUPATION").ToString()))
+                LB_SummaryHTML = LB_SummaryHTML.Replace("[MStatus]", Server.HtmlEncode(dt_Ptdetail.Rows(0)("MARRITALSTATUS").ToString()))
+                LB_SummaryHTML = LB_SummaryHTML.Replace("[NextKin]", Server.HtmlEncode(dt_Ptdetail.Rows(0)("NEXTOFKIN").ToString()))
+                LB_SummaryHTML = LB_SummaryHTML.Replace("[Relation]", Server.HtmlEncode(dt_Ptdetail.Rows(0)("KINRELATION").ToString()))
                 LB_SummaryHTML = LB_SummaryHTML.Replace("[PrintDate]", DateTime.Now.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture))
                 If IsDBNull(dt_Ptdetail.Rows(0)("PTD_DATE")) Then
                     sCalcDOB = ""
@@ -116,9 +117,9 @@ Partial Public Class EMR_GrowthChart
                 End If
                 LB_PrintHTMLContent = LB_PrintHTMLContent.Replace("[RegDate]", sCalcDOB)
                 LB_PrintHTMLContent = LB_PrintHTMLContent.Replace("[UserName]", StrConv(CStr(Session("UserName")), vbProperCase))
-                LB_PrintHTMLContent = LB_PrintHTMLContent.Replace("[DocQualification]", CStr(DoctorList.Item(0).DocQualification.ToString))
-                LB_PrintHTMLContent = LB_PrintHTMLContent.Replace("[Speciality]", CStr(DoctorList.Item(0).DepartmentName.ToString()))
-                LB_PrintHTMLContent = LB_PrintHTMLContent.Replace("[DoctorName]", CStr(DoctorList.Item(0).Salutation & " " & DoctorList.Item(0).DocName.ToString()))
+                LB_PrintHTMLContent = LB_PrintHTMLContent.Replace("[DocQualification]", Server.HtmlEncode(CStr(DoctorList.Item(0).DocQualification.ToString)))
+                LB_PrintHTMLContent = LB_PrintHTMLContent.Replace("[Speciality]", Server.HtmlEncode(CStr(DoctorList.Item(0).DepartmentName.ToString())))
+                LB_PrintHTMLContent = LB_PrintHTMLContent.Replace("[DoctorName]", Server.HtmlEncode(CStr(DoctorList.Item(0).Salutation & " " & DoctorList.Item(0).DocName.ToString())))
 
                 If Request("er") = 1 Then
                     LB_PrintHTMLContent = LB_PrintHTMLContent.Replace("[Nurse]", "Nurse")
@@ -129,7 +130,7 @@ Partial Public Class EMR_GrowthChart
 
             PrintAreaDiv.InnerHtml = LB_SummaryHTML
             PrintAreaBottom.InnerHtml = LB_PrintHTMLContent
-            RunScript("$('#PrintAreaDiv').css('display','none;');")
+            RunScript("$('#PrintAreaDiv').css('display','none');")
         Catch ex As Exception
             genFn.AddToLogFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl, ex, "", "")
         End Try

@@ -84,13 +84,13 @@ Partial Class EMR_GrowthChart
                     objMin = Nothing
                 End If
                 If Not IsNothing(objMin) Then
-                    ' Convert.ToInt32 rounds halves to even, so 14.5 becomes 14 and 15.5 becomes
-                    ' 16.
-                    MinValue = Convert.ToInt32(objMin)
+                    ' Rounded down, so a lowest reading of 9.6 gives 9 and still lowers the
+                    ' axis below it.
+                    MinValue = Convert.ToInt32(Math.Floor(CDbl(objMin)))
                 End If
                 ' The maximum may include zeros. An all-zero table gives 0, which leaves the
                 ' default 36.
-                MaxValue = Convert.ToInt32(dtResultBMILChart.Compute("max(val)", String.Empty))
+                MaxValue = Convert.ToInt32(Math.Ceiling(CDbl(dtResultBMILChart.Compute("max(val)", String.Empty))))
             End If
             Dim GridLineValue As Integer
             GridLineValue = -1
@@ -251,7 +251,7 @@ Partial Class EMR_GrowthChart
             strXMLedit = strXMLedit & AnimationString
 
 
-            strXMLedit = strXMLedit + "</graph>'"
+            strXMLedit = strXMLedit + "</graph>"
 
             Return strXMLedit
 

@@ -319,7 +319,7 @@ Partial Class EMR_GrowthChart
             strNoofDays = strNoofDays & strAnimationXY
 
 
-            strNoofDays = strNoofDays & "</graph>'"
+            strNoofDays = strNoofDays & "</graph>"
 
             Return strNoofDays
 

@@ -286,7 +286,7 @@ Partial Class EMR_GrowthChart
             FcstrChart += "</styles>"
             strChart += FcstrChart
 
-            strChart += "</graph>'"
+            strChart += "</graph>"
             Return strChart
         Catch ex As Exception
             ' Failures are logged with the method name and request URL, and the caller gets an

@@ -113,11 +113,11 @@ Partial Public Class EMR_GrowthChart
                     dtMin = Nothing
                 End If
                 If Not IsNothing(dtMin) Then
-                    ' Convert.ToInt32 rounds halves to even, so 14.5 becomes 14 and 15.5 becomes
-                    ' 16.
-                    minVal = Convert.ToInt32(dtMin)
+                    ' Rounded down, so a lowest reading of 9.6 gives 9 and still lowers the
+                    ' axis below it.
+                    minVal = Convert.ToInt32(Math.Floor(CDbl(dtMin)))
                 End If
-                maxVal = Convert.ToInt32(dtHt.Compute("max(val)", String.Empty))
+                maxVal = Convert.ToInt32(Math.Ceiling(CDbl(dtHt.Compute("max(val)", String.Empty))))
             End If
             Dim dtp As New DataTable
             dtp = cls.GetDefaultValueGC2To20BMIForAge(PtSex, Type)
@@ -208,7 +208,7 @@ Partial Public Class EMR_GrowthChart
                 BuildPercentile85.AppendLine("<dataset seriesName='' renderAs='Line' color='" & ChartColor & "' showValues='0' parentYAxis='S' anchorBorderColor='" & ChartColor & "' anchorRadius='2' anchorBorderThickness='2'>")
                 BuildPercentile97.AppendLine("<dataset seriesName='' renderAs='Line' color='" & ChartColor & "' showValues='0' parentYAxis='S' anchorBorderColor='" & ChartColor & "' anchorRadius='2' anchorBorderThickness='2'>")
             End If
-            BuildPatientachieved.AppendLine("<dataset seriesName='Weight' renderAs='Line' color='" & ChartLineColor & "' showValues='0' parentYAxis='P' anchorBorderColor='" & ChartLineColor & "' anchorRadius='2' anchorBorderThickness='2'>")
+            BuildPatientachieved.AppendLine("<dataset seriesName='BMI' renderAs='Line' color='" & ChartLineColor & "' showValues='0' parentYAxis='P' anchorBorderColor='" & ChartLineColor & "' anchorRadius='2' anchorBorderThickness='2'>")
             For Each dr As Object In dtp.Rows
                 ' For US, AGEMOS is in months and only whole-year rows become categories. For IN,
                 ' every row is used.
@@ -235,65 +235,65 @@ Partial Public Class EMR_GrowthChart
                             If Not String.IsNullOrEmpty(dr("P3")) Then
                                 BuildPercentile3.AppendLine("<set value='" & Val(dr("P3")) & "' />")
                             Else
-                                BuildPercentile3.AppendLine("<set value=" & """" & "' />")
+                                BuildPercentile3.AppendLine("<set value='' />")
                             End If
                         Else
-                            BuildPercentile3.AppendLine("<set value=" & """" & "' />")
+                            BuildPercentile3.AppendLine("<set value='' />")
                         End If
                         If Not IsDBNull(dr("P10")) Then
                             If Not String.IsNullOrEmpty(dr("P10")) Then
                                 BuildPercentile10.AppendLine("<set value='" & Val(dr("P10")) & "' />")
                             Else
-                                BuildPercentile10.AppendLine("<set value=" & """" & "' />")
+                                BuildPercentile10.AppendLine("<set value='' />")
                             End If
                         Else
-                            BuildPercentile10.AppendLine("<set value=" & """" & "' />")
+                            BuildPercentile10.AppendLine("<set value='' />")
                         End If
 
                         If Not IsDBNull(dr("P25")) Then
                             If Not String.IsNullOrEmpty(dr("P25")) Then
                                 BuildPercentile25.AppendLine("<set value='" & Val(dr("P25")) & "' />")
                             Else
-                                BuildPercentile25.AppendLine("<set value=" & """" & "' />")
+                                BuildPercentile25.AppendLine("<set value='' />")
                             End If
                         Else
-                            BuildPercentile25.AppendLine("<set value=" & """" & "' />")
+                            BuildPercentile25.AppendLine("<set value='' />")
                         End If
                         If Not IsDBNull(dr("P50")) Then
                             If Not String.IsNullOrEmpty(dr("P50")) Then
                                 BuildPercentile50.AppendLine("<set value='" & Val(dr("P50")) & "' />")
                             Else
-                                BuildPercentile50.AppendLine("<set value=" & """" & "' />")
+                                BuildPercentile50.AppendLine("<set value='' />")
                             End If
                         Else
-                            BuildPercentile50.AppendLine("<set value=" & """" & "' />")
+                            BuildPercentile50.AppendLine("<set value='' />")
                         End If
                         If Not IsDBNull(dr("P75")) Then
                             If Not String.IsNullOrEmpty(dr("P75")) Then
                                 BuildPercentile75.AppendLine("<set value='" & Val(dr("P75")) & "' />")
                             Else
-                                BuildPercentile75.AppendLine("<set value=" & """" & "' />")
+                                BuildPercentile75.AppendLine("<set value='' />")
                             End If
                         Else
-                            BuildPercentile75.AppendLine("<set value=" & """" & "' />")
+                            BuildPercentile75.AppendLine("<set value='' />")
                         End If
                         If Not IsDBNull(dr("P90")) Then
                             If Not String.IsNullOrEmpty(dr("P90")) Then
                                 BuildPercentile90.AppendLine("<set value='" & Val(dr("P90")) & "' />")
                             Else
-                                BuildPercentile90.AppendLine("<set value=" & """" & "' />")
+                                BuildPercentile90.AppendLine("<set value='' />")
                             End If
                         Else
-                            BuildPercentile90.AppendLine("<set value=" & """" & "' />")
+                            BuildPercentile90.AppendLine("<set value='' />")
                         End If
                         If Not IsDBNull(dr("P95")) Then
                             If Not String.IsNullOrEmpty(dr("P95")) Then
                                 BuildPercentile95.AppendLine("<set value='" & Val(dr("P95")) & "' />")
                             Else
-                                BuildPercentile95.AppendLine("<set value=" & """" & "' />")
+                                BuildPercentile95.AppendLine("<set value='' />")
                             End If
                         Else
-                            BuildPercentile95.AppendLine("<set value=" & """" & "' />")
+                            BuildPercentile95.AppendLine("<set value='' />")
                         End If
 
                         If Type = "US" Then
@@ -301,20 +301,20 @@ Partial Public Class EMR_GrowthChart
                                 If Not String.IsNullOrEmpty(dr("P85")) Then
                                     BuildPercentile85.AppendLine("<set value='" & Val(dr("P85")) & "' />")
                                 Else
-                                    BuildPercentile85.AppendLine("<set value=" & """" & "' />")
+                                    BuildPercentile85.AppendLine("<set value='' />")
                                 End If
                             Else
-                                BuildPercentile85.AppendLine("<set value=" & """" & "' />")
+                                BuildPercentile85.AppendLine("<set value='' />")
                             End If
 
                             If Not IsDBNull(dr("P97")) Then
                                 If Not String.IsNullOrEmpty(dr("P97")) Then
                                     BuildPercentile97.AppendLine("<set value='" & Val(dr("P97")) & "' />")
                                 Else
-                                    BuildPercentile97.AppendLine("<set value=" & """" & "' />")
+                                    BuildPercentile97.AppendLine("<set value='' />")
                                 End If
                             Else
-                                BuildPercentile97.AppendLine("<set value=" & """" & "' />")
+                                BuildPercentile97.AppendLine("<set value='' />")
                             End If
                         End If
 
@@ -407,7 +407,7 @@ Partial Public Class EMR_GrowthChart
 
             strCat = strCat & xml_Style
 
-            strCat = strCat & "</graph>'"
+            strCat = strCat & "</graph>"
 
             Xml = strCat
 

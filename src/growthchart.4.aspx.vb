@@ -286,10 +286,10 @@ Partial Class EMR_GrowthChart
                                 If Not String.IsNullOrEmpty(drr("GCC_P1")) Then
                                     lipIN1.AppendLine("<set value='" & Val(drr("GCC_P1")) & "' />")
                                 Else
-                                    lipIN1.AppendLine("<set value=""' />")
+                                    lipIN1.AppendLine("<set value='' />")
                                 End If
                             Else
-                                lipIN1.AppendLine("<set value=""' />")
+                                lipIN1.AppendLine("<set value='' />")
                             End If
                         End If
                     End If
@@ -297,21 +297,21 @@ Partial Class EMR_GrowthChart
                         If Not String.IsNullOrEmpty(drr("P3")) Then
                             lip3.AppendLine("<set value='" & Val(drr("P3")) & "' />")
                         Else
-                            lip3.AppendLine("<set value=""' />")
+                            lip3.AppendLine("<set value='' />")
                         End If
                     Else
-                        lip3.AppendLine("<set value=""' />")
+                        lip3.AppendLine("<set value='' />")
                     End If
 
                     If Not IsDBNull(drr("P5")) Then
                         If Not String.IsNullOrEmpty(drr("P5")) Then
                             lip5.AppendLine("<set value='" & Val(drr("P5")) & "' />")
                         Else
-                            lip5.AppendLine("<set value=""' />")
+                            lip5.AppendLine("<set value='' />")
                         End If
 
                     Else
-                        lip5.AppendLine("<set value=""' />")
+                        lip5.AppendLine("<set value='' />")
 
                     End If
                     If Type = "US" Then
@@ -319,10 +319,10 @@ Partial Class EMR_GrowthChart
                             If Not String.IsNullOrEmpty(drr("P10")) Then
                                 lip10.AppendLine("<set value='" & Val(drr("P10")) & "' />")
                             Else
-                                lip10.AppendLine("<set value=""' />")
+                                lip10.AppendLine("<set value='' />")
                             End If
                         Else
-                            lip10.AppendLine("<set value=""' />")
+                            lip10.AppendLine("<set value='' />")
                         End If
                     End If
                     If Type <> "" Then
@@ -331,11 +331,11 @@ Partial Class EMR_GrowthChart
                                 If Not String.IsNullOrEmpty(drr("GCC_P15")) Then
                                     lipIN15.AppendLine("<set value='" & Val(drr("GCC_P15")) & "' />")
                                 Else
-                                    lipIN15.AppendLine("<set value=""' />")
+                                    lipIN15.AppendLine("<set value='' />")
                                 End If
 
                             Else
-                                lipIN15.AppendLine("<set value=""' />")
+                                lipIN15.AppendLine("<set value='' />")
 
                             End If
                         End If
@@ -344,28 +344,28 @@ Partial Class EMR_GrowthChart
                         If Not String.IsNullOrEmpty(drr("P25")) Then
                             lip25.AppendLine("<set value='" & Val(drr("P25")) & "' />")
                         Else
-                            lip25.AppendLine("<set value=""' />")
+                            lip25.AppendLine("<set value='' />")
                         End If
                     Else
-                        lip25.AppendLine("<set value=""' />")
+                        lip25.AppendLine("<set value='' />")
                     End If
                     If Not IsDBNull(drr("P50")) Then
                         If Not String.IsNullOrEmpty(drr("P50")) Then
                             lip50.AppendLine("<set value='" & Val(drr("P50")) & "' />")
                         Else
-                            lip50.AppendLine("<set value=""' />")
+                            lip50.AppendLine("<set value='' />")
                         End If
                     Else
-                        lip50.AppendLine("<set value=""' />")
+                        lip50.AppendLine("<set value='' />")
                     End If
                     If Not IsDBNull(drr("P75")) Then
                         If Not String.IsNullOrEmpty(drr("P75")) Then
                             lip75.AppendLine("<set value='" & Val(drr("P75")) & "' />")
                         Else
-                            lip75.AppendLine("<set value=""' />")
+                            lip75.AppendLine("<set value='' />")
                         End If
                     Else
-                        lip75.AppendLine("<set value=""' />")
+                        lip75.AppendLine("<set value='' />")
                     End If
                     If Type <> "" Then
                         If Type = "IN" Then
@@ -373,10 +373,10 @@ Partial Class EMR_GrowthChart
                                 If Not String.IsNullOrEmpty(drr("GCC_P85")) Then
                                     lipIN85.AppendLine("<set value='" & Val(drr("GCC_P85")) & "' />")
                                 Else
-                                    lipIN85.AppendLine("<set value=""' />")
+                                    lipIN85.AppendLine("<set value='' />")
                                 End If
                             Else
-                                lipIN85.AppendLine("<set value=""' />")
+                                lipIN85.AppendLine("<set value='' />")
                             End If
                         End If
                     End If
@@ -385,29 +385,29 @@ Partial Class EMR_GrowthChart
                             If Not String.IsNullOrEmpty(drr("P90")) Then
                                 lip90.AppendLine("<set value='" & Val(drr("P90")) & "' />")
                             Else
-                                lip90.AppendLine("<set value=""' />")
+                                lip90.AppendLine("<set value='' />")
                             End If
                         Else
-                            lip90.AppendLine("<set value=""' />")
+                            lip90.AppendLine("<set value='' />")
                         End If
                     End If
                     If Not IsDBNull(drr("P95")) Then
                         If Not String.IsNullOrEmpty(drr("P95")) Then
                             lip95.AppendLine("<set value='" & Val(drr("P95")) & "' />")
                         Else
-                            lip95.AppendLine("<set value=""' />")
+                            lip95.AppendLine("<set value='' />")
                         End If
                     Else
-                        lip95.AppendLine("<set value=""' />")
+                        lip95.AppendLine("<set value='' />")
                     End If
                     If Not IsDBNull(drr("P97")) Then
                         If Not String.IsNullOrEmpty(drr("P97")) Then
                             lip97.AppendLine("<set value='" & Val(drr("P97")) & "' />")
                         Else
-                            lip97.AppendLine("<set value=""' />")
+                            lip97.AppendLine("<set value='' />")
                         End If
                     Else
-                        lip97.AppendLine("<set value=""' />")
+                        lip97.AppendLine("<set value='' />")
                     End If
                     If Type <> "" Then
                         If Type = "IN" Then
@@ -415,10 +415,10 @@ Partial Class EMR_GrowthChart
                                 If Not String.IsNullOrEmpty(drr("GCC_P99")) Then
                                     lipIN99.AppendLine("<set value='" & Val(drr("GCC_P99")) & "' />")
                                 Else
-                                    lipIN99.AppendLine("<set value=""' />")
+                                    lipIN99.AppendLine("<set value='' />")
                                 End If
                             Else
-                                lipIN99.AppendLine("<set value=""' />")
+                                lipIN99.AppendLine("<set value='' />")
                             End If
                         End If
                     End If
@@ -530,7 +530,7 @@ Partial Class EMR_GrowthChart
             styleTxt = styleTxt & "</application>"
             styleTxt = styleTxt & "</styles>"
             mReturnText = mReturnText + styleTxt
-            mReturnText = mReturnText + "</graph>'"
+            mReturnText = mReturnText + "</graph>"
             Return mReturnText
         Catch ex As Exception
             GenFuncObj.AddToLogFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl, ex, "", "")

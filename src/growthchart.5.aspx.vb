@@ -222,7 +222,7 @@ Partial Class EMR_GrowthChart
             End If
 
 
-            If Type = "US" Then
+            If Type <> "IN" Then
                 strP10.AppendLine("<dataset seriesName='' renderAs='Line' color='" & colorAxis & "' showValues='0' parentYAxis='S' anchorBorderColor='" & colorAxis & "' anchorRadius='2' anchorBorderThickness='2'>")
                 strP90.AppendLine("<dataset seriesName='' renderAs='Line' color='" & colorAxis & "' showValues='0' parentYAxis='S' anchorBorderColor='" & colorAxis & "' anchorRadius='2' anchorBorderThickness='2'>")
             End If
@@ -312,7 +312,7 @@ Partial Class EMR_GrowthChart
             xml = xml & strP3.ToString
             xml = xml & strP5.ToString
 
-            If Type = "US" Then
+            If Type <> "IN" Then
                 xml = xml & strP10.ToString
             End If
             If Type = "IN" Then
@@ -324,7 +324,7 @@ Partial Class EMR_GrowthChart
             If Type = "IN" Then
                 xml = xml & srSPLP85.ToString
             End If
-            If Type = "US" Then
+            If Type <> "IN" Then
                 xml = xml & strP90.ToString
             End If
             xml = xml & strP95.ToString
@@ -365,7 +365,7 @@ Partial Class EMR_GrowthChart
             stylexml = stylexml & "</styles>"
             xml = xml & stylexml
 
-            xml = xml & "</graph>'"
+            xml = xml & "</graph>"
             Return xml
 
         Catch ex As Exception

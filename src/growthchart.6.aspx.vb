@@ -272,7 +272,7 @@ Partial Class EMR_GrowthChart
 
             tmpStr += chartAnimation
 
-            tmpStr += "</graph>'"
+            tmpStr += "</graph>"
 
             retStr = tmpStr.ToString
 

@@ -344,7 +344,7 @@ Partial Public Class EMR_GrowthChart
             strHealthy = strHealthy & strStyle3
 
 
-            strHealthy = strHealthy & "</graph>'"
+            strHealthy = strHealthy & "</graph>"
             Return strHealthy
 
         Catch ex As Exception

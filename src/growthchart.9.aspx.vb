@@ -319,7 +319,7 @@ Partial Class EMR_GrowthChart
             StyleDef = StyleDef + "</styles>"
             DrawStr = DrawStr + StyleDef
 
-            DrawStr = DrawStr + "</graph>'"
+            DrawStr = DrawStr + "</graph>"
 
             Return DrawStr
         Catch ex As Exception

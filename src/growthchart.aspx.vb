@@ -38,7 +38,7 @@ Partial Public Class EMR_GrowthChart
                             _genFun.RunScript(Me, "ShowError('Error','Invalid DOB date Format')", False)
                         Else
                             Dim datediff = Now - PtDOB : Dim intdatediff As Integer = CInt(datediff.TotalDays) : PtAgeInYears = intdatediff / 365
-                            intPtYrs = CInt(intdatediff / 365)
+                            intPtYrs = intdatediff \ 365
                         End If
                     ElseIf Not IsDBNull(dtPatientAge.Rows(0)("PtYrs")) Then
                         intPtYrs = Val(dtPatientAge.Rows(0)("PtYrs"))

@@ -79,8 +79,10 @@ Public Class ChartTests
         Assert.Equal("125", Chart("DrawGC36Height", Girl, "F", "IN").@yAxisMaxValue)
     End Sub
 
-    ' Any sex other than M takes the female rows; a patient with no visits gets the curves alone.
+    ' Any sex other than M takes the female rows, with an empty set where the table has no value
+    ' (the IAP girls' BMI has no 90th centile); a patient with no visits gets the curves alone.
     <Fact> Public Sub OtherSexIsDrawnFemaleAndNoVisitsDrawNoPoints()
+        Assert.Equal("Female: 5 To 18 IAP GROWTH CHART", Chart("DrawBMI2To20", "T-NONE", "U", "IN").@caption)
         Dim g As XElement = Chart("DrawGC36Weight", "T-NONE", "U", "IN")
         Assert.Equal("Female: BIRTH TO 60 MONTHS WHO GROWTH CHART", g.@caption)
         Assert.Contains("6.4", ValuesAt(g, "5"))

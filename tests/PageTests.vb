@@ -13,7 +13,7 @@ Public Class PageTests
         Dim header As String = html.Substring(html.IndexOf("id=""PrintAreaDiv"""))
         Dim footer As String = header.Substring(header.IndexOf("id=""PrintAreaBottom"""))
         For Each text As String In {"<b>" & Execute("SELECT hospitalname FROM hospital LIMIT 1").ToString() & "</b>",
-                                    "<td>Mr. Arun</td>", "<td>Male</td>", "<td>10 Years</td>", "<td>15/12/2026</td>", "<td>04/05/2020</td>",
+                                    "<td>Mr. Arun</td>", "<td>Rose &amp; Crown Lane<br />", "<td>Male</td>", "<td>10 Years</td>", "<td>15/12/2026</td>", "<td>04/05/2020</td>",
                                     "<td>Doctor</td><td>Dr. Asha Rao</td>", "<td>MD</td>", "<td>Paediatrics</td>"}
             Assert.Contains(text, header)
         Next
@@ -22,13 +22,15 @@ Public Class PageTests
         Next
     End Sub
 
-    ' The 2-20 year group from 3 years of age; with Type=IN the 5-18 year group from 5.
+    ' The 2-20 year group from 3 years of age; with Type=IN the 5-18 year group from 5. hdnPtData
+    ' holds the completed years: 4 years and 8 months give 4.
     <Theory>
-    <InlineData("T-1Y", "US", "divGraphFor36", "divGraphFor2To20", "li36Height")>
-    <InlineData("T-4Y", "IN", "divGraphFor36", "divGraphFor2To20", "li36Height")>
-    <InlineData("T-4Y", "US", "divGraphFor2To20", "divGraphFor36", "li2To20Height")>
-    Public Sub AgeChoosesTheGroup(ByVal PtNo As String, ByVal Type As String, ByVal Shown As String, ByVal Hidden As String, ByVal Tab As String)
+    <InlineData("T-1Y", "US", "divGraphFor36", "divGraphFor2To20", "li36Height", "T-1Y|F|1")>
+    <InlineData("T-4Y", "IN", "divGraphFor36", "divGraphFor2To20", "li36Height", "T-4Y|M|4")>
+    <InlineData("T-4Y", "US", "divGraphFor2To20", "divGraphFor36", "li2To20Height", "T-4Y|M|4")>
+    Public Sub AgeChoosesTheGroup(ByVal PtNo As String, ByVal Type As String, ByVal Shown As String, ByVal Hidden As String, ByVal Tab As String, ByVal PtData As String)
         Dim html As String = OpenPage(PtNo, Type)
+        Assert.Contains("value=""" & PtData & """", html)
         Assert.Contains("id=""" & Shown & """", html)
         Assert.DoesNotContain("id=""" & Hidden & """", html)
         Assert.Contains("$('#" & Tab & "').click();", html)

@@ -21,7 +21,8 @@ Public Class TestData
             INSERT INTO patients (pt_no, ptc_title, ptc_ptname, ptc_sex, ptd_dob, ptd_date) VALUES
                 ('T-BOY', 'Mr', 'ravi kumar', 'M', '2010-03-15', '2015-06-01'), ('T-GIRL', 'Ms', 'mira', 'F', '2024-01-30', '2024-02-01'),
                 ('T-10Y', 'Mr', 'arun', 'M', current_date - 3660, '2020-05-04'), ('T-1Y', 'Ms', 'lina', 'F', current_date - 400, current_date),
-                ('T-4Y', 'Mr', 'omar', 'M', current_date - 1500, current_date);
+                ('T-4Y', 'Mr', 'omar', 'M', current_date - 1700, current_date);
+            UPDATE patients SET ptc_loadd1 = 'Rose & Crown Lane' WHERE pt_no = 'T-10Y';
             INSERT INTO visits VALUES ('T-BOY', '2015-06-10', 110, 19, NULL), ('T-BOY', '2016-01-20', 116, 21, NULL),
                 ('T-BOY', '2016-09-01', 118, 22, NULL), ('T-BOY', '2025-05-05', 208, 123, NULL),
                 ('T-GIRL', '2024-03-12', 55, 4.5, 37), ('T-GIRL', '2024-07-10', 63, 6.8, 41), ('T-GIRL', '2024-07-25', 64, 7, 42),
@@ -50,9 +51,9 @@ Public Class TestData
         End Using
     End Function
 
-    ''' <summary>The page method's answer, parsed (its trailing quote dropped).</summary>
+    ''' <summary>The page method's answer, parsed as XML.</summary>
     Public Shared Function Chart(ByVal ChartType As String, ByVal PtNo As String, ByVal PtSex As String, ByVal Type As String) As XElement
-        Return XElement.Parse(EMR_GrowthChart.DrawGrowthChart(ChartType, PtNo, PtSex, Type).TrimEnd("'"c))
+        Return XElement.Parse(EMR_GrowthChart.DrawGrowthChart(ChartType, PtNo, PtSex, Type))
     End Function
 
     ''' <summary>The values of each dataset (the patient's is the last) at the first category with that label.</summary>

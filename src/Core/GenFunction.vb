@@ -27,7 +27,7 @@ Namespace Cylaza.Sysatro.CAS.Core
             Dim dt As DataTable = Domain.Database.Query("SELECT hospitalname AS ""HospitalName"", address AS ""HospitalAddress"", " &
                 "phone AS ""HospitalPhone"", email AS ""HospitalEmail"" FROM hospital LIMIT 1")
             For Each col As DataColumn In dt.Columns
-                Html = Html.Replace("[" & col.ColumnName & "]", If(dt.Rows.Count > 0, dt.Rows(0)(col).ToString(), ""))
+                Html = Html.Replace("[" & col.ColumnName & "]", HttpUtility.HtmlEncode(If(dt.Rows.Count > 0, dt.Rows(0)(col).ToString(), "")))
             Next
         End Sub
     End Class

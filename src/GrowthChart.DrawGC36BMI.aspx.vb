@@ -11,7 +11,7 @@ Imports System.Web.Services
 
 Partial Class EMR_GrowthChart
     Inherits System.Web.UI.Page
-#Region "chart pattern drawing"
+#Region "Growth Chart 36 Months BMI"
     Public Shared Function DrawGC36BMI(ByVal Ptno As String, ByVal PtSex As String) As String
         Dim objGenFunction As New GenFunction
         Try

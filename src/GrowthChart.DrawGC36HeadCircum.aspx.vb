@@ -15,7 +15,7 @@ Partial Class EMR_GrowthChart
     Inherits System.Web.UI.Page
 
 
-#Region " 0 -24 months head circumference"
+#Region " 0 -36 months head circumference"
 
 
 

@@ -15,7 +15,7 @@ Imports CylazaFx40.Sysatro.CAS.Domain.EMR.Entities
 Partial Class EMR_GrowthChart
     Inherits System.Web.UI.Page
 
-#Region "Draw Grahp36Weight.xml"
+#Region "Draw Graph36Weight"
     ''' <summary>
     ''' Builds the weight-for-age chart XML: percentile curves from the sex-specific reference
     ''' table, the patient's monthly weights, y-axis limits and kilogram guide lines. Any failure is
@@ -109,7 +109,6 @@ Partial Class EMR_GrowthChart
             Dim defaultMin36 As Integer = 0
             Dim defaultMax36 As Integer = 16
 
-            'Merged Tables Task 1
             Dim colToAgeMosInDouble As DataColumn = New DataColumn("AGEMOSDBL")
             colToAgeMosInDouble.DataType = Type.GetType("System.Double")
             dtDefVal36.Columns.Add(colToAgeMosInDouble)
@@ -129,7 +128,6 @@ Partial Class EMR_GrowthChart
             Dim i28 As Integer
 
             For Each drRow As DataRow In dtDefVal36.Rows
-                'Merged Tables Task 2
                 drRow("AGEMOSDBL") = Val(drRow("AGEMOS"))
             Next
 

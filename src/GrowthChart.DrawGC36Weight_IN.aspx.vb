@@ -11,7 +11,7 @@ Imports Cylaza.Sysatro.CAS.Core
 
 Partial Public Class EMR_GrowthChart
     Inherits System.Web.UI.Page
-#Region "Malaysia Growth Chart"
+#Region "GC Weight for Age 36 And 60 Months"
     ''' <summary>
     ''' Builds the chart XML string for one patient's weight for age. Type "IN" gives 0 to 60 months
     ''' and the GCC_P1, P15, P85 and P99 curves. Any other Type gets the 36-month range, but the P10

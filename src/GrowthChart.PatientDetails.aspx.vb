@@ -1,6 +1,6 @@
 Imports System.Web
-Imports Cylaza.Mediware.CAS.Core
-Imports Cylaza.Mediware.CAS.Domain
+Imports Cylaza.Sysatro.CAS.Core
+Imports Cylaza.Sysatro.CAS.Domain
 
 Partial Public Class EMR_GrowthChart
     Inherits System.Web.UI.Page

@@ -126,7 +126,7 @@ Partial Class EMR_GrowthChart
             Dim strDataSetP90 As New Text.StringBuilder
             Dim strDataSetP95 As New Text.StringBuilder
             Dim strDataSetP97 As New Text.StringBuilder
-            Dim strDataSetCM As New Text.StringBuilder
+            Dim strDataSetBMI As New Text.StringBuilder
 
             Dim strChartTitle As String
             Dim strBMIGCLineColor As String
@@ -162,7 +162,7 @@ Partial Class EMR_GrowthChart
             strDataSetP90.AppendLine("<dataset seriesName='' renderAs='Line' color='" & strBMIGCLineColor & "' showValues='0' parentYAxis='S' anchorBorderColor='" & strBMIGCLineColor & "' anchorRadius='2' anchorBorderThickness='2'>")
             strDataSetP95.AppendLine("<dataset seriesName='' renderAs='Line' color='" & strBMIGCLineColor & "' showValues='0' parentYAxis='S' anchorBorderColor='" & strBMIGCLineColor & "' anchorRadius='2' anchorBorderThickness='2'>")
             strDataSetP97.AppendLine("<dataset seriesName='' renderAs='Line' color='" & strBMIGCLineColor & "' showValues='0' parentYAxis='S' anchorBorderColor='" & strBMIGCLineColor & "' anchorRadius='2' anchorBorderThickness='2'>")
-            strDataSetCM.AppendLine("<dataset seriesName='Weight' renderAs='Line' color='" & strBMIGCWeightLineColor & "' showValues='0' parentYAxis='P' anchorBorderColor='" & strBMIGCWeightLineColor & "' anchorRadius='2' anchorBorderThickness='2'>")
+            strDataSetBMI.AppendLine("<dataset seriesName='Weight' renderAs='Line' color='" & strBMIGCWeightLineColor & "' showValues='0' parentYAxis='P' anchorBorderColor='" & strBMIGCWeightLineColor & "' anchorRadius='2' anchorBorderThickness='2'>")
             For Each row In dtDefaultValue.Rows
                 ' Only whole-year rows become categories. AGEMOS 24 becomes label 2.
                 If (Math.Round(Val(row("AGEMOS"))) Mod 12) = 0 Then
@@ -181,13 +181,13 @@ Partial Class EMR_GrowthChart
                         strDataSetP97.AppendLine("<set  value='" & Val(row("P97")) & "' />")
                         ' AGEMOS/12 matches the whole-year AgeMosDbl keys written above, so 24
                         ' months finds year 2.
-                        Dim TestRow As DataRow = dtResultBMILChart.Select("AgeMosDbl=" & (Math.Round(Val(row("AGEMOS"))) / 12), "").FirstOrDefault
-                        If Val(TestRow("val")) = 0 Then
+                        Dim PtRow As DataRow = dtResultBMILChart.Select("AgeMosDbl=" & (Math.Round(Val(row("AGEMOS"))) / 12), "").FirstOrDefault
+                        If Val(PtRow("val")) = 0 Then
                             ' An empty value leaves a gap, which connectNullData='1' in the header
                             ' bridges with a line.
-                            strDataSetCM.AppendLine("<set value='" & "" & "' />")
+                            strDataSetBMI.AppendLine("<set value='" & "" & "' />")
                         Else
-                            strDataSetCM.AppendLine("<set value='" & TestRow("val") & "' />")
+                            strDataSetBMI.AppendLine("<set value='" & PtRow("val") & "' />")
                         End If
                         GridLineValue = Math.Round(Val(row("AGEMOS")))
                     End If
@@ -205,7 +205,7 @@ Partial Class EMR_GrowthChart
             strDataSetP90.AppendLine("</dataset>")
             strDataSetP95.AppendLine("</dataset>")
             strDataSetP97.AppendLine("</dataset>")
-            strDataSetCM.AppendLine("</dataset>")
+            strDataSetBMI.AppendLine("</dataset>")
 
             strXMLedit = strXMLedit + strDataSetP3.ToString
             strXMLedit = strXMLedit + strDataSetP10.ToString
@@ -215,7 +215,7 @@ Partial Class EMR_GrowthChart
             strXMLedit = strXMLedit + strDataSetP90.ToString
             strXMLedit = strXMLedit + strDataSetP95.ToString
             strXMLedit = strXMLedit + strDataSetP97.ToString
-            strXMLedit = strXMLedit + strDataSetCM.ToString
+            strXMLedit = strXMLedit + strDataSetBMI.ToString
 
             'Default values trend Line
             strTrend = "  <trendlines>"

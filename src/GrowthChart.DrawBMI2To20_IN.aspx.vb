@@ -68,13 +68,13 @@ Partial Public Class EMR_GrowthChart
             Dim cnt As Integer
             ' One row per whole year, inclusive at both ends: 19 rows for 2–20 and 14 rows for
             ' 5–18.
-            Dim Age As Integer = 2
-            Dim AdditionAge As Integer = 20
+            Dim AgeFrom As Integer = 2
+            Dim AgeTo As Integer = 20
             If Type = "IN" Then
-                Age = 5
-                AdditionAge = 18
+                AgeFrom = 5
+                AgeTo = 18
             End If
-            For cnt = Age To AdditionAge
+            For cnt = AgeFrom To AgeTo
                 Dim dr As DataRow
                 dr = dtHt.NewRow()
                 dr.Item("AgeMosDbl") = cnt
@@ -82,9 +82,9 @@ Partial Public Class EMR_GrowthChart
                     If dt.Rows.Count > 0 Then
                         ' If several readings share a year, only the first match is plotted. A
                         ' year with no reading gets 0, which later code treats as "no value".
-                        Dim rEcords As DataRow = dt.Select("AgeYr =" & cnt, "").FirstOrDefault
-                        If Not IsNothing(rEcords) Then
-                            dr.Item("Val") = Val(rEcords.Item("BMI"))
+                        Dim drReading As DataRow = dt.Select("AgeYr =" & cnt, "").FirstOrDefault
+                        If Not IsNothing(drReading) Then
+                            dr.Item("Val") = Val(drReading.Item("BMI"))
                         Else
                             dr.Item("Val") = 0
                         End If
@@ -100,52 +100,52 @@ Partial Public Class EMR_GrowthChart
             Dim maxVal As Integer = 0
             If dtHt.Rows.Count > 0 Then
                 Dim dtMaxMin As New DataTable
-                Dim dtMin As Object = New Object()
+                Dim objMin As Object = New Object()
                 ' Zeros are left out of the minimum so that missing years do not pull the axis
                 ' down to 0. If every year is 0, minVal stays 0 and the default lower bound is
                 ' kept.
                 If dtHt.Select("val <> 0", "").Count > 0 Then
                     dtMaxMin = dtHt.Select("val <> 0", "").CopyToDataTable()
                     If dtMaxMin.Rows.Count > 0 Then
-                        dtMin = dtMaxMin.Compute("min(val)", String.Empty)
+                        objMin = dtMaxMin.Compute("min(val)", String.Empty)
                     End If
                 Else
-                    dtMin = Nothing
+                    objMin = Nothing
                 End If
-                If Not IsNothing(dtMin) Then
+                If Not IsNothing(objMin) Then
                     ' Rounded down, so a lowest reading of 9.6 gives 9 and still lowers the
                     ' axis below it.
-                    minVal = Convert.ToInt32(Math.Floor(CDbl(dtMin)))
+                    minVal = Convert.ToInt32(Math.Floor(CDbl(objMin)))
                 End If
                 maxVal = Convert.ToInt32(Math.Ceiling(CDbl(dtHt.Compute("max(val)", String.Empty))))
             End If
             Dim dtp As New DataTable
             dtp = cls.GetDefaultValueGC2To20BMIForAge(PtSex, Type)
             Dim Agegap As Integer = -1
-            ' ConAgeMin and ConAgeMax are the y-axis (BMI) bounds, 10 to 36 by default. They are
+            ' BMIAxisMin and BMIAxisMax are the y-axis (BMI) bounds, 10 to 36 by default. They are
             ' widened only when the patient's values fall outside that range.
-            Dim ConAgeMin As Integer = 10
-            Dim ConAgeMax As Integer = 36
+            Dim BMIAxisMin As Integer = 10
+            Dim BMIAxisMax As Integer = 36
             ' Step between horizontal gridlines: 2 for the 2–20 chart, 1 for the 5–18 chart.
             Dim gap As Integer = 2
             If Type = "IN" Then
                 gap = 1
             End If
 
-            If minVal < ConAgeMin And minVal <> 0 Then
+            If minVal < BMIAxisMin And minVal <> 0 Then
                 ' Rounds to an even number and adds a margin of 2 below, e.g. minVal 5 gives
                 ' ToInt32(2.5)=2, then 4-2=2. minVal 1 gives -2, which is clamped to 0.
-                ConAgeMin = Convert.ToInt32(minVal / 2) * 2 - 2
-                If ConAgeMin < 0 Then
-                    ConAgeMin = 0
+                BMIAxisMin = Convert.ToInt32(minVal / 2) * 2 - 2
+                If BMIAxisMin < 0 Then
+                    BMIAxisMin = 0
                 End If
             End If
 
-            If maxVal > ConAgeMax Then
+            If maxVal > BMIAxisMax Then
                 ' Rounds to an even number and adds a margin of 2 above, e.g. maxVal 37 gives
                 ' ToInt32(18.5)=18, then 36+2=38. Both bounds therefore stay even, so a step of 2
-                ' in the gridline loop lands exactly on ConAgeMax.
-                ConAgeMax = Convert.ToInt32(maxVal / 2) * 2 + 2
+                ' in the gridline loop lands exactly on BMIAxisMax.
+                BMIAxisMax = Convert.ToInt32(maxVal / 2) * 2 + 2
             End If
 
             Dim strCat As String = ""
@@ -192,7 +192,7 @@ Partial Public Class EMR_GrowthChart
                               " chartLeftMargin='10'  "
 
             strCat = strCat & " chartRightMargin='10' useRoundEdges='1' legendBorderAlpha='1' " & _
-                              " yAxisMinValue='" & ConAgeMin & "' yAxisMaxValue='" & ConAgeMax & "' showOnTop='0' >"
+                              " yAxisMinValue='" & BMIAxisMin & "' yAxisMaxValue='" & BMIAxisMax & "' showOnTop='0' >"
 
             strCat = strCat & "<categories>"
             BuildPercentile3.AppendLine("<dataset seriesName='' renderAs='Line' color='" & ChartColor & "' showValues='0' parentYAxis='S' anchorBorderColor='" & ChartColor & "' anchorRadius='2' anchorBorderThickness='2'>")
@@ -384,7 +384,7 @@ Partial Public Class EMR_GrowthChart
 
             ' Each gridline value is written twice, and the second copy has valueonright='1'. With
             ' the defaults 10 to 36 and a step of 2, that gives 14 values and 28 lines.
-            For i As Integer = ConAgeMin To ConAgeMax Step gap
+            For i As Integer = BMIAxisMin To BMIAxisMax Step gap
                 strTrendLine = strTrendLine & "<line  startvalue='" & i & "' color='" & ChartColor & "' showOnTop='0' thickness='1' isTrendZone='1'/>"
                 strTrendLine = strTrendLine & "<line  startvalue='" & i & "' color='" & ChartColor & "' showOnTop='0' Thickness='1'  isTrendZone='1' valueonright='1' showbelow='1' />"
             Next

@@ -17,17 +17,17 @@ Partial Class EMR_GrowthChart
         Try
             Dim objGrowthChartBLL As New Cylaza.Sysatro.CAS.Domain.GrowthChartBLL
             Dim dtPatientDob As New DataTable
-            Dim strDOB As Date
-            Dim tableTempForCWC, tableTempForLength, tableTempForBMI As DataTable
+            Dim PtDOB As Date
+            Dim tableTempForLength, tableTempForBMI As DataTable
             dtPatientDob = objGrowthChartBLL.GetPatientDOBAndSex(Ptno)
             ' Rows(0) throws when the patient has no record, and the Catch below then returns an
             ' empty chart.
-            objGenFunction.ConvertToDate(dtPatientDob.Rows(0).Item("PtDob"), strDOB, "dd/MM/yyyy")
+            objGenFunction.ConvertToDate(dtPatientDob.Rows(0).Item("PtDob"), PtDOB, "dd/MM/yyyy")
             tableTempForBMI = New DataTable
             tableTempForBMI = objGrowthChartBLL.GetPatient36BMI(Ptno)
 
+            Dim HeightSquared As Double
             Dim BMI As Double
-            Dim RoundTestdbl As Double
 
             Dim colRoundHtVal As DataColumn
             Dim colRoundWtVal As DataColumn
@@ -46,14 +46,14 @@ Partial Class EMR_GrowthChart
             For Each rowTempForBMI As DataRow In tableTempForBMI.Rows
                 ' Height arrives in centimetres, so this is height in metres squared, not a BMI
                 ' yet. For example, 80 cm gives 0.8 * 0.8 = 0.64.
-                BMI = Val(rowTempForBMI.Item("Height")) / 100 * (Val(rowTempForBMI.Item("Height")) / 100)
+                HeightSquared = Val(rowTempForBMI.Item("Height")) / 100 * (Val(rowTempForBMI.Item("Height")) / 100)
                 ' Weight in kg over metres squared gives kg/m2. For example, 10.24 kg / 0.64 = 16.
-                RoundTestdbl = Val(rowTempForBMI.Item("weight")) / BMI
+                BMI = Val(rowTempForBMI.Item("weight")) / HeightSquared
                 ' The "00#" format rounds to a whole number and Val turns it back into a number.
                 ' For example, 15.6 becomes "016" and then 16. Both columns get the same rounded
                 ' value.
-                rowTempForBMI.Item("RoundHtVal") = Val(Format(Val(RoundTestdbl), "00#"))
-                rowTempForBMI.Item("RoundWtVal") = Val(Format(Val(RoundTestdbl), "00#"))
+                rowTempForBMI.Item("RoundHtVal") = Val(Format(BMI, "00#"))
+                rowTempForBMI.Item("RoundWtVal") = Val(Format(BMI, "00#"))
             Next rowTempForBMI
 
             tableTempForLength = New DataTable
@@ -175,56 +175,54 @@ Partial Class EMR_GrowthChart
                 intIncrement = intIncrement + 1
             Next
 
-            Dim intCurrentAge As Integer
-            intCurrentAge = -1
-            Dim strNoofDays, strLastNoofDays As String
-            strNoofDays = ""
-            strLastNoofDays = ""
+            Dim intLastLength As Integer
+            intLastLength = -1
+            Dim strXML, strTrendlines As String
+            strXML = ""
+            strTrendlines = ""
 
             Dim strsbWT3, strsbWT5, strsbWT10, strsbWT25, strsbWT50, strsbWT75, strsbWT90, strsbWT95, strsbWT97 As New System.Text.StringBuilder
             Dim strsbRatio As New System.Text.StringBuilder
-            Dim strGenderColor, strGenderColorNegative, strLineThickAnchorColorBMI As String
+            Dim strCaption, strLineColor, strLineThickAnchorColorBMI As String
 
             ' Any value other than "M" gets the female caption and colours.
             If PtSex = "M" Then
-                strGenderColor = "Male:"
-                strGenderColorNegative = "#3399FF"
+                strCaption = "Male:"
+                strLineColor = "#3399FF"
                 strLineThickAnchorColorBMI = "#A60053"
             Else
-                strGenderColor = "Female:"
-                strGenderColorNegative = "#EF74EF"
+                strCaption = "Female:"
+                strLineColor = "#EF74EF"
                 strLineThickAnchorColorBMI = "#61D549"
             End If
 
-            strGenderColor = strGenderColor & " BIRTH TO 24 MONTHS GROWTH CHART"
+            strCaption = strCaption & " BIRTH TO 24 MONTHS GROWTH CHART"
 
 
-            strNoofDays = "<graph palette='1' caption='" & strGenderColor & "' subCaption='Body Mass Index Chart'  showLegend='1'  hovercapbg='FFCCFF' toolTipBorder='FFFF99' divLineColor='FFFFFF' divLineAlpha='10' yaxisname='BMI (kg/m2)' xaxisname='Age' "
+            strXML = "<graph palette='1' caption='" & strCaption & "' subCaption='Body Mass Index Chart'  showLegend='1'  hovercapbg='FFCCFF' toolTipBorder='FFFF99' divLineColor='FFFFFF' divLineAlpha='10' yaxisname='BMI (kg/m2)' xaxisname='Age' "
             'Changes for yAxisMinValue and yAxisMaxValue
 
-            strNoofDays = strNoofDays & " bgcolor='FFFFFF' showShadow='1' showValues='0' canvasBgColor='FFFFFF'  showYAxisValues='0' connectNullData='1'"
-            strNoofDays = strNoofDays & " canvasBorderColor='FFFFFF' canvasBorderThickness='1' "
+            strXML = strXML & " bgcolor='FFFFFF' showShadow='1' showValues='0' canvasBgColor='FFFFFF'  showYAxisValues='0' connectNullData='1'"
+            strXML = strXML & " canvasBorderColor='FFFFFF' canvasBorderThickness='1' "
 
-            strNoofDays = strNoofDays & " canvasBaseColor='FFFFFF' zeroPlaneColor='FFFFFF' canvasBaseAlpha='10' "
-            strNoofDays = strNoofDays & " divLineIsDashed='0' divLineDashLen='0' divLineDashGap='0' numberPrefix='' "
-            strNoofDays = strNoofDays & "  chartTopMargin='10' chartBottomMargin='10'  chartLeftMargin='10'  "
+            strXML = strXML & " canvasBaseColor='FFFFFF' zeroPlaneColor='FFFFFF' canvasBaseAlpha='10' "
+            strXML = strXML & " divLineIsDashed='0' divLineDashLen='0' divLineDashGap='0' numberPrefix='' "
+            strXML = strXML & "  chartTopMargin='10' chartBottomMargin='10'  chartLeftMargin='10'  "
             ' The y-axis range uses the bounds computed above, so those must be final before this
             ' string is built.
-            strNoofDays = strNoofDays & " chartRightMargin='10' useRoundEdges='1' legendBorderAlpha='1'  yAxisMinValue='" & intStartWT & "' yAxisMaxValue='" & intEndWT & "' showOnTop='0' >"
+            strXML = strXML & " chartRightMargin='10' useRoundEdges='1' legendBorderAlpha='1'  yAxisMinValue='" & intStartWT & "' yAxisMaxValue='" & intEndWT & "' showOnTop='0' >"
 
 
-            strNoofDays = strNoofDays & "<categories>"
+            strXML = strXML & "<categories>"
 
 
-            strsbWT3.AppendLine("<dataset seriesName='' renderAs='Line' color='" & strGenderColorNegative & "' showValues='0' parentYAxis='S' anchorBorderColor='" & strGenderColorNegative & "' anchorRadius='2' anchorBorderThickness='2'>>")
-            strsbWT5.AppendLine("<dataset seriesName='' renderAs='Line' color='" & strGenderColorNegative & "' showValues='0' parentYAxis='S' anchorBorderColor='" & strGenderColorNegative & "' anchorRadius='2' anchorBorderThickness='2'>>")
-            strsbWT10.AppendLine("<dataset seriesName='' renderAs='Line' color='" & strGenderColorNegative & "' showValues='0' parentYAxis='S' anchorBorderColor='" & strGenderColorNegative & "' anchorRadius='2' anchorBorderThickness='2'>")
-            strsbWT25.AppendLine("<dataset seriesName='' renderAs='Line' color='" & strGenderColorNegative & "' showValues='0' parentYAxis='S' anchorBorderColor='" & strGenderColorNegative & "' anchorRadius='2' anchorBorderThickness='2'>")
-            strsbWT50.AppendLine("<dataset seriesName='' renderAs='Line' color='" & strGenderColorNegative & "' showValues='0' parentYAxis='S' anchorBorderColor='" & strGenderColorNegative & "' anchorRadius='2' anchorBorderThickness='2'>")
+            strsbWT3.AppendLine("<dataset seriesName='' renderAs='Line' color='" & strLineColor & "' showValues='0' parentYAxis='S' anchorBorderColor='" & strLineColor & "' anchorRadius='2' anchorBorderThickness='2'>>")
+            strsbWT5.AppendLine("<dataset seriesName='' renderAs='Line' color='" & strLineColor & "' showValues='0' parentYAxis='S' anchorBorderColor='" & strLineColor & "' anchorRadius='2' anchorBorderThickness='2'>>")
+            strsbWT10.AppendLine("<dataset seriesName='' renderAs='Line' color='" & strLineColor & "' showValues='0' parentYAxis='S' anchorBorderColor='" & strLineColor & "' anchorRadius='2' anchorBorderThickness='2'>")
+            strsbWT25.AppendLine("<dataset seriesName='' renderAs='Line' color='" & strLineColor & "' showValues='0' parentYAxis='S' anchorBorderColor='" & strLineColor & "' anchorRadius='2' anchorBorderThickness='2'>")
+            strsbWT50.AppendLine("<dataset seriesName='' renderAs='Line' color='" & strLineColor & "' showValues='0' parentYAxis='S' anchorBorderColor='" & strLineColor & "' anchorRadius='2' anchorBorderThickness='2'>")
             strsbRatio.AppendLine("<dataset seriesName='BMI' renderAs='Line' color='" & strLineThickAnchorColorBMI & "' showValues='0' parentYAxis='S' anchorBorderColor='" & strLineThickAnchorColorBMI & "' anchorRadius='2' anchorBorderThickness='2'>")
 
-            tableTempForCWC = New DataTable
-            tableTempForCWC = tableTempForLength.Select("", "LENGTHCMDBL").CopyToDataTable()
 
             Dim rowtempResultCWC As Object
 
@@ -235,9 +233,9 @@ Partial Class EMR_GrowthChart
                 ' Every dataset must get exactly one set for each category, or the series shift
                 ' against the labels. That is why all the appends sit inside this one branch.
                 ' Adjacent rows with the same number are emitted once.
-                If intCurrentAge <> Val(Format(Val(rowtempResultCWC("LENGTHCMDBL")), "00#")) Then
-                    strNoofDays = strNoofDays & "<category Label='" & Val(Format(Val(rowtempResultCWC("LENGTH_CM")), "00#")) & "' Thickness='1' color='FF4747' dashed='0'/>"
-                    strNoofDays = strNoofDays & "<vLine linePosition='0'  color='" & strGenderColorNegative & "' Thickness='1'/>"
+                If intLastLength <> Val(Format(Val(rowtempResultCWC("LENGTHCMDBL")), "00#")) Then
+                    strXML = strXML & "<category Label='" & Val(Format(Val(rowtempResultCWC("LENGTH_CM")), "00#")) & "' Thickness='1' color='FF4747' dashed='0'/>"
+                    strXML = strXML & "<vLine linePosition='0'  color='" & strLineColor & "' Thickness='1'/>"
                     '3
                     strsbWT3.AppendLine("<set value='" & Val(rowtempResultCWC("P3").ToString) & "' />")
                     '5
@@ -267,12 +265,12 @@ Partial Class EMR_GrowthChart
                     End If
 
 
-                    intCurrentAge = Val(Format(Val(rowtempResultCWC("LENGTHCMDBL")), "00#"))
+                    intLastLength = Val(Format(Val(rowtempResultCWC("LENGTHCMDBL")), "00#"))
                 End If
             Next rowtempResultCWC
 
 
-            strNoofDays = strNoofDays & "</categories>"
+            strXML = strXML & "</categories>"
 
 
             strsbWT3.AppendLine("</dataset>")
@@ -281,26 +279,26 @@ Partial Class EMR_GrowthChart
             strsbWT25.AppendLine("</dataset>")
             strsbWT50.AppendLine("</dataset>")
             strsbRatio.AppendLine("</dataset>")
-            strNoofDays = strNoofDays & strsbWT3.ToString
-            strNoofDays = strNoofDays & strsbWT5.ToString
-            strNoofDays = strNoofDays & strsbWT10.ToString
-            strNoofDays = strNoofDays & strsbWT25.ToString
-            strNoofDays = strNoofDays & strsbWT50.ToString
-            strNoofDays = strNoofDays & strsbRatio.ToString
+            strXML = strXML & strsbWT3.ToString
+            strXML = strXML & strsbWT5.ToString
+            strXML = strXML & strsbWT10.ToString
+            strXML = strXML & strsbWT25.ToString
+            strXML = strXML & strsbWT50.ToString
+            strXML = strXML & strsbRatio.ToString
 
             'trendlines..
-            strLastNoofDays = "  <trendlines>"
+            strTrendlines = "  <trendlines>"
 
             ' Two lines are drawn for every whole unit between the bounds, inclusive, and the
             ' second one is labelled on the right. For 10 to 21 that is 12 values and 24 lines.
             For intRowIncrement = intStartWT To intEndWT Step intWTSpace
-                strLastNoofDays = strLastNoofDays & "<line displayvalue='" & intRowIncrement & "' startvalue='" & intRowIncrement & "' color='" & strGenderColorNegative & "' showOnTop='0' thickness='1' isTrendZone='1'/>"
-                strLastNoofDays = strLastNoofDays & "<line displayvalue='" & intRowIncrement & "'  startvalue='" & intRowIncrement & "' color='" & strGenderColorNegative & "' showOnTop='0' Thickness='1' isTrendZone='1' valueonright='1' showbelow='1' />"
+                strTrendlines = strTrendlines & "<line displayvalue='" & intRowIncrement & "' startvalue='" & intRowIncrement & "' color='" & strLineColor & "' showOnTop='0' thickness='1' isTrendZone='1'/>"
+                strTrendlines = strTrendlines & "<line displayvalue='" & intRowIncrement & "'  startvalue='" & intRowIncrement & "' color='" & strLineColor & "' showOnTop='0' Thickness='1' isTrendZone='1' valueonright='1' showbelow='1' />"
             Next
 
-            strLastNoofDays = strLastNoofDays & "</trendlines>"
+            strTrendlines = strTrendlines & "</trendlines>"
 
-            strNoofDays = strNoofDays & strLastNoofDays
+            strXML = strXML & strTrendlines
 
             Dim strAnimationXY As String
             strAnimationXY = ""
@@ -316,12 +314,12 @@ Partial Class EMR_GrowthChart
             strAnimationXY = strAnimationXY & "</application>"
             strAnimationXY = strAnimationXY & "</styles>"
 
-            strNoofDays = strNoofDays & strAnimationXY
+            strXML = strXML & strAnimationXY
 
 
-            strNoofDays = strNoofDays & "</graph>"
+            strXML = strXML & "</graph>"
 
-            Return strNoofDays
+            Return strXML
 
         Catch ex As Exception
             ' Every failure is logged with the request URL, and callers then receive an empty

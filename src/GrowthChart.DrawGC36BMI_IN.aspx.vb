@@ -162,7 +162,7 @@ Partial Class EMR_GrowthChart
             Dim PTSexstring As String = ""
             Dim SexCoolorCode As String = ""
             Dim SexCoolorCodeBMI As String = ""
-            Dim sbM1C As New Text.StringBuilder
+            Dim sbM3C As New Text.StringBuilder
             Dim sbM5C As New Text.StringBuilder
             Dim sbM10C As New Text.StringBuilder
             Dim sbM25C As New Text.StringBuilder
@@ -172,10 +172,10 @@ Partial Class EMR_GrowthChart
             Dim sbM95C As New Text.StringBuilder
             Dim sbM97C As New Text.StringBuilder
 
-            Dim sbXGCCurCM As New Text.StringBuilder
-            Dim sbXGCCurM85 As New Text.StringBuilder
-            Dim sbXGCCurF15 As New Text.StringBuilder
-            Dim sbXGCCurF85 As New Text.StringBuilder
+            Dim sbGccP1 As New Text.StringBuilder
+            Dim sbGccP15 As New Text.StringBuilder
+            Dim sbGccP85 As New Text.StringBuilder
+            Dim sbGccP99 As New Text.StringBuilder
             Dim sbBMI As New Text.StringBuilder
 
             If PtSex = "M" Then
@@ -213,17 +213,16 @@ Partial Class EMR_GrowthChart
             ' below are each gated on the same Type test and must stay matched. A Type other than
             ' IN or US gets only the shared series.
             If Type <> "" AndAlso Type = "IN" Then
-                sbXGCCurCM.AppendLine("<dataset seriesName='' renderAs='Line' color='" & SexCoolorCode & "' showValues='0' parentYAxis='S' anchorBorderColor='" & SexCoolorCode & "' anchorRadius='2' anchorBorderThickness='2'>")
+                sbGccP1.AppendLine("<dataset seriesName='' renderAs='Line' color='" & SexCoolorCode & "' showValues='0' parentYAxis='S' anchorBorderColor='" & SexCoolorCode & "' anchorRadius='2' anchorBorderThickness='2'>")
             End If
 
-            sbM1C.AppendLine("<dataset seriesName='' renderAs='Line' color='" & SexCoolorCode & "' showValues='0' parentYAxis='S' anchorBorderColor='" & SexCoolorCode & "' anchorRadius='2' anchorBorderThickness='2'>")
+            sbM3C.AppendLine("<dataset seriesName='' renderAs='Line' color='" & SexCoolorCode & "' showValues='0' parentYAxis='S' anchorBorderColor='" & SexCoolorCode & "' anchorRadius='2' anchorBorderThickness='2'>")
             sbM5C.AppendLine("<dataset seriesName='' renderAs='Line' color='" & SexCoolorCode & "' showValues='0' parentYAxis='S' anchorBorderColor='" & SexCoolorCode & "' anchorRadius='2' anchorBorderThickness='2'>")
             If Type <> "" AndAlso Type = "US" Then
                 sbM10C.AppendLine("<dataset seriesName='' renderAs='Line' color='" & SexCoolorCode & "' showValues='0' parentYAxis='S' anchorBorderColor='" & SexCoolorCode & "' anchorRadius='2' anchorBorderThickness='2'>")
             End If
             If Type <> "" AndAlso Type = "IN" Then
-                ' This builder is fed from GCC_P15 in the loop below, despite its name.
-                sbXGCCurM85.AppendLine("<dataset seriesName='' renderAs='Line' color='" & SexCoolorCode & "' showValues='0' parentYAxis='S' anchorBorderColor='" & SexCoolorCode & "' anchorRadius='2' anchorBorderThickness='2'>")
+                sbGccP15.AppendLine("<dataset seriesName='' renderAs='Line' color='" & SexCoolorCode & "' showValues='0' parentYAxis='S' anchorBorderColor='" & SexCoolorCode & "' anchorRadius='2' anchorBorderThickness='2'>")
             End If
             sbM25C.AppendLine("<dataset seriesName='' renderAs='Line' color='" & SexCoolorCode & "' showValues='0' parentYAxis='S' anchorBorderColor='" & SexCoolorCode & "' anchorRadius='2' anchorBorderThickness='2'>")
             sbM50C.AppendLine("<dataset seriesName='' renderAs='Line' color='" & SexCoolorCode & "' showValues='0' parentYAxis='S' anchorBorderColor='" & SexCoolorCode & "' anchorRadius='2' anchorBorderThickness='2'>")
@@ -232,14 +231,13 @@ Partial Class EMR_GrowthChart
                 sbM90C.AppendLine("<dataset seriesName='' renderAs='Line' color='" & SexCoolorCode & "' showValues='0' parentYAxis='S' anchorBorderColor='" & SexCoolorCode & "' anchorRadius='2' anchorBorderThickness='2'>")
             End If
             If Type <> "" AndAlso Type = "IN" Then
-                ' This builder is fed from GCC_P85 in the loop below.
-                sbXGCCurF15.AppendLine("<dataset seriesName='' renderAs='Line' color='" & SexCoolorCode & "' showValues='0' parentYAxis='S' anchorBorderColor='" & SexCoolorCode & "' anchorRadius='2' anchorBorderThickness='2'>")
+                sbGccP85.AppendLine("<dataset seriesName='' renderAs='Line' color='" & SexCoolorCode & "' showValues='0' parentYAxis='S' anchorBorderColor='" & SexCoolorCode & "' anchorRadius='2' anchorBorderThickness='2'>")
             End If
             sbM95C.AppendLine("<dataset seriesName='' renderAs='Line' color='" & SexCoolorCode & "' showValues='0' parentYAxis='S' anchorBorderColor='" & SexCoolorCode & "' anchorRadius='2' anchorBorderThickness='2'>")
             sbM97C.AppendLine("<dataset seriesName='' renderAs='Line' color='" & SexCoolorCode & "' showValues='0' parentYAxis='S' anchorBorderColor='" & SexCoolorCode & "' anchorRadius='2' anchorBorderThickness='2'>")
 
             If Type <> "" AndAlso Type = "IN" Then
-                sbXGCCurF85.AppendLine("<dataset seriesName='' renderAs='Line' color='" & SexCoolorCode & "' showValues='0' parentYAxis='S' anchorBorderColor='" & SexCoolorCode & "' anchorRadius='2' anchorBorderThickness='2'>")
+                sbGccP99.AppendLine("<dataset seriesName='' renderAs='Line' color='" & SexCoolorCode & "' showValues='0' parentYAxis='S' anchorBorderColor='" & SexCoolorCode & "' anchorRadius='2' anchorBorderThickness='2'>")
             End If
 
             ' The patient series uses its own colour so it stands apart from the percentile
@@ -269,24 +267,24 @@ Partial Class EMR_GrowthChart
                         ' the gap.
                         If IsDBNull(drLength("GCC_P1")) = False Then
                             If String.IsNullOrEmpty(drLength("GCC_P1")) = False Then
-                                sbXGCCurCM.AppendLine("<set value='" & Val(drLength("GCC_P1")) & "' />")
+                                sbGccP1.AppendLine("<set value='" & Val(drLength("GCC_P1")) & "' />")
                             Else
-                                sbXGCCurCM.AppendLine("<set value='' />")
+                                sbGccP1.AppendLine("<set value='' />")
                             End If
                         Else
-                            sbXGCCurCM.AppendLine("<set value='' />")
+                            sbGccP1.AppendLine("<set value='' />")
                         End If
 
                     End If
 
                     If IsDBNull(drLength("P3")) = False Then
                         If String.IsNullOrEmpty(drLength("P3")) = False Then
-                            sbM1C.AppendLine("<set value='" & Val(drLength("P3")) & "' />")
+                            sbM3C.AppendLine("<set value='" & Val(drLength("P3")) & "' />")
                         Else
-                            sbM1C.AppendLine("<set value='' />")
+                            sbM3C.AppendLine("<set value='' />")
                         End If
                     Else
-                        sbM1C.AppendLine("<set value='' />")
+                        sbM3C.AppendLine("<set value='' />")
                     End If
 
                     If IsDBNull(drLength("P5")) = False Then
@@ -317,12 +315,12 @@ Partial Class EMR_GrowthChart
 
                         If IsDBNull(drLength("GCC_P15")) = False Then
                             If String.IsNullOrEmpty(drLength("GCC_P15")) = False Then
-                                sbXGCCurM85.AppendLine("<set value='" & Val(drLength("GCC_P15")) & "' />")
+                                sbGccP15.AppendLine("<set value='" & Val(drLength("GCC_P15")) & "' />")
                             Else
-                                sbXGCCurM85.AppendLine("<set value='' />")
+                                sbGccP15.AppendLine("<set value='' />")
                             End If
                         Else
-                            sbXGCCurM85.AppendLine("<set value='' />")
+                            sbGccP15.AppendLine("<set value='' />")
                         End If
 
                     End If
@@ -362,12 +360,12 @@ Partial Class EMR_GrowthChart
 
                         If IsDBNull(drLength("GCC_P85")) = False Then
                             If String.IsNullOrEmpty(drLength("GCC_P85")) = False Then
-                                sbXGCCurF15.AppendLine("<set value='" & Val(drLength("GCC_P85")) & "' />")
+                                sbGccP85.AppendLine("<set value='" & Val(drLength("GCC_P85")) & "' />")
                             Else
-                                sbXGCCurF15.AppendLine("<set value='' />")
+                                sbGccP85.AppendLine("<set value='' />")
                             End If
                         Else
-                            sbXGCCurF15.AppendLine("<set value='' />")
+                            sbGccP85.AppendLine("<set value='' />")
                         End If
 
                     End If
@@ -410,12 +408,12 @@ Partial Class EMR_GrowthChart
 
                         If IsDBNull(drLength("GCC_P99")) = False Then
                             If String.IsNullOrEmpty(drLength("GCC_P99")) = False Then
-                                sbXGCCurF85.AppendLine("<set value='" & Val(drLength("GCC_P99")) & "' />")
+                                sbGccP99.AppendLine("<set value='" & Val(drLength("GCC_P99")) & "' />")
                             Else
-                                sbXGCCurF85.AppendLine("<set value='' />")
+                                sbGccP99.AppendLine("<set value='' />")
                             End If
                         Else
-                            sbXGCCurF85.AppendLine("<set value='' />")
+                            sbGccP99.AppendLine("<set value='' />")
                         End If
 
                     End If
@@ -446,13 +444,13 @@ Partial Class EMR_GrowthChart
             html1 = html1 & "</categories>"
 
             If Type <> "" AndAlso Type = "IN" Then
-                sbXGCCurCM.AppendLine("</dataset>")
-                sbXGCCurM85.AppendLine("</dataset>")
-                sbXGCCurF15.AppendLine("</dataset>")
-                sbXGCCurF85.AppendLine("</dataset>")
+                sbGccP1.AppendLine("</dataset>")
+                sbGccP15.AppendLine("</dataset>")
+                sbGccP85.AppendLine("</dataset>")
+                sbGccP99.AppendLine("</dataset>")
             End If
 
-            sbM1C.AppendLine("</dataset>")
+            sbM3C.AppendLine("</dataset>")
             sbM5C.AppendLine("</dataset>")
             If Type = "US" Then
                 sbM10C.AppendLine("</dataset>")
@@ -471,21 +469,21 @@ Partial Class EMR_GrowthChart
             ' Append order sets the dataset order in the chart, running from the lowest percentile
             ' to the highest, with the patient series last.
             If Type <> "" AndAlso Type = "IN" Then
-                html1 = html1 & sbXGCCurCM.ToString
+                html1 = html1 & sbGccP1.ToString
             End If
-            html1 = html1 & sbM1C.ToString
+            html1 = html1 & sbM3C.ToString
             html1 = html1 & sbM5C.ToString
             If Type = "US" Then
                 html1 = html1 & sbM10C.ToString
             End If
             If Type <> "" AndAlso Type = "IN" Then
-                html1 = html1 & sbXGCCurM85.ToString
+                html1 = html1 & sbGccP15.ToString
             End If
             html1 = html1 & sbM25C.ToString
             html1 = html1 & sbM50C.ToString
             html1 = html1 & sbM75C.ToString
             If Type <> "" AndAlso Type = "IN" Then
-                html1 = html1 & sbXGCCurF15.ToString
+                html1 = html1 & sbGccP85.ToString
             End If
             If Type = "US" Then
                 html1 = html1 & sbM90C.ToString
@@ -493,7 +491,7 @@ Partial Class EMR_GrowthChart
             html1 = html1 & sbM95C.ToString
             html1 = html1 & sbM97C.ToString
             If Type <> "" AndAlso Type = "IN" Then
-                html1 = html1 & sbXGCCurF85.ToString
+                html1 = html1 & sbGccP99.ToString
             End If
 
             html1 = html1 & sbBMI.ToString

@@ -36,13 +36,13 @@ Partial Class EMR_GrowthChart
             GenFun.ConvertToDate(CStr(DTpatientDOBSex.Rows(0).Item("PtDob")), Begindate, "dd/MM/yyyy")
 
             'Get Patient head circumference data
-            Dim PtMthHStWt As New DataTable
-            PtMthHStWt = BLL.GetPatient36HeadCirc(Ptno)
+            Dim PtHCDT As New DataTable
+            PtHCDT = BLL.GetPatient36HeadCirc(Ptno)
             Dim DCPtMthAge As New DataColumn("AgeMnth")
             DCPtMthAge.DataType = System.Type.GetType("System.Double")
-            PtMthHStWt.Columns.Add(DCPtMthAge)
+            PtHCDT.Columns.Add(DCPtMthAge)
             Dim Resultdate As Date = Nothing
-            For Each DR As DataRow In PtMthHStWt.Rows
+            For Each DR As DataRow In PtHCDT.Rows
                 ' Each measurement is dated the 28th of its month and year, and age is counted in
                 ' whole months since birth, less one when the birth day is later than the 28th.
                 ' Example: born 30/01/2020 and measured in 3/2020 gives (0*12+3)-1 = 2, then 1.
@@ -65,18 +65,18 @@ Partial Class EMR_GrowthChart
             PtLinkDT.Columns.Add(DcAgeMosFill)
             PtLinkDT.Columns.Add(DcValFill)
 
-            Dim PtDT As New DataTable
+            Dim RefDT As New DataTable
             ' The reference curves are chosen by the patient's sex and the "US" set.
-            PtDT = BLL.GetDefaultValueGC36HeadCirc(PtSex, "US")
+            RefDT = BLL.GetDefaultValueGC36HeadCirc(PtSex, "US")
 
-            ' The upper bound is inclusive, so months 0 through PtDT.Rows.Count get one row each.
+            ' The upper bound is inclusive, so months 0 through RefDT.Rows.Count get one row each.
             ' A month with no measurement gets 0, and 0 means "not measured" everywhere below.
-            For i As Integer = 0 To PtDT.Rows.Count
+            For i As Integer = 0 To RefDT.Rows.Count
                 DrPtLink = PtLinkDT.NewRow
                 DrPtLink("AgeMosDbl") = i
                 ' If several measurements fall in the same month, only the first returned row is
                 ' used. A non-numeric HC reads as 0 and is treated as not measured.
-                Dim Tmp As DataRow = PtMthHStWt.Select("AgeMnth =" & i, "").FirstOrDefault
+                Dim Tmp As DataRow = PtHCDT.Select("AgeMnth =" & i, "").FirstOrDefault
                 If Not IsNothing(Tmp) Then
                     DrPtLink("Val") = Val(Tmp("HC"))
                 Else
@@ -89,27 +89,27 @@ Partial Class EMR_GrowthChart
             Dim MaxCm As Integer = 0
             If PtLinkDT.Rows.Count > 0 Then
                 Dim DTTemp As New DataTable
-                Dim MinMths As Object = New Object
+                Dim MinHC As Object = New Object
                 ' The minimum skips the 0 placeholders. The maximum can include them harmlessly,
                 ' because real values are above 0. With no measurements both stay 0, and the axis
                 ' keeps its defaults.
                 If PtLinkDT.Select("val <> 0", "").Count > 0 Then
                     DTTemp = PtLinkDT.Select("val <> 0", "").CopyToDataTable
                     If DTTemp.Rows.Count > 0 Then
-                        MinMths = DTTemp.Compute("min(val)", String.Empty)
+                        MinHC = DTTemp.Compute("min(val)", String.Empty)
                     End If
                 Else
-                    MinMths = Nothing
+                    MinHC = Nothing
                 End If
-                If Not IsNothing(MinMths) Then
-                    MinCm = Convert.ToInt32(MinMths)
+                If Not IsNothing(MinHC) Then
+                    MinCm = Convert.ToInt32(MinHC)
                 End If
                 MaxCm = Convert.ToInt32(PtLinkDT.Compute("max(val)", String.Empty))
 
             End If
             Dim DCMosFill As DataColumn = New DataColumn("AGEMOSDBL")
             DCMosFill.DataType = System.Type.GetType("System.Double")
-            PtDT.Columns.Add(DCMosFill)
+            RefDT.Columns.Add(DCMosFill)
 
             Dim MinXCm As Integer = 30
             Dim MaxXCm As Integer = 52
@@ -134,7 +134,7 @@ Partial Class EMR_GrowthChart
 
             ' This gives a numeric copy of AGEMOS, so Select sorts ages as numbers and not as
             ' text.
-            For Each DR1 As DataRow In PtDT.Rows
+            For Each DR1 As DataRow In RefDT.Rows
                 DR1("AGEMOSDBL") = Val(DR1("AGEMOS"))
             Next
             Dim num As Integer = -1
@@ -188,25 +188,25 @@ Partial Class EMR_GrowthChart
             Stemp5.AppendLine("<dataset seriesName='' renderAs='Line' color='" & fontColor & "' showValues='0' parentYAxis='S' anchorBorderColor='" & fontColor & "' anchorRadius='2' anchorBorderThickness='2'>")
             ' P3 to P50 curves are always drawn. P75 to P97 are opened only when some reference
             ' row has that value, so those builders stay empty for references without them.
-            If PtDT.Select("P75 is not null", "AgeMosDbl").Length > 0 Then
+            If RefDT.Select("P75 is not null", "AgeMosDbl").Length > 0 Then
                 Stemp6.AppendLine("<dataset seriesName='' renderAs='Line' color='" & fontColor & "' showValues='0' parentYAxis='S' anchorBorderColor='" & fontColor & "' anchorRadius='2' anchorBorderThickness='2' >")
             End If
-            If PtDT.Select("P90 is not null", "AgeMosDbl").Length > 0 Then
+            If RefDT.Select("P90 is not null", "AgeMosDbl").Length > 0 Then
                 Stemp7.AppendLine("<dataset seriesName='' renderAs='Line' color='" & fontColor & "' showValues='0' parentYAxis='S' anchorBorderColor='" & fontColor & "' anchorRadius='2' anchorBorderThickness='2' >")
             End If
-            If PtDT.Select("P95 is not null", "AgeMosDbl").Length > 0 Then
+            If RefDT.Select("P95 is not null", "AgeMosDbl").Length > 0 Then
                 Stemp8.AppendLine("<dataset seriesName='' renderAs='Line' color='" & fontColor & "' showValues='0' parentYAxis='S' anchorBorderColor='" & fontColor & "' anchorRadius='2' anchorBorderThickness='2' >")
             End If
-            If PtDT.Select("P97 is not null", "AgeMosDbl").Length > 0 Then
+            If RefDT.Select("P97 is not null", "AgeMosDbl").Length > 0 Then
                 Stemp9.AppendLine("<dataset seriesName='' renderAs='Line' color='" & fontColor & "' showValues='0' parentYAxis='S' anchorBorderColor='" & fontColor & "' anchorRadius='2' anchorBorderThickness='2' >")
             End If
             PtStemp.AppendLine("<dataset seriesName='Head Circumference' renderAs='Line' color='" & fontColorCanvas & "' showValues='0' parentYAxis='S' anchorBorderColor='" & fontColorCanvas & "' anchorRadius='2' anchorBorderThickness='2'>")
             Dim CopyPtDT As New DataTable
-            CopyPtDT = PtDT.Select("", "AGEMOSDBL").CopyToDataTable
+            CopyPtDT = RefDT.Select("", "AGEMOSDBL").CopyToDataTable
 
             ' If the reference table has no rows, CopyToDataTable throws and the chart comes back
             ' empty.
-            For Each dr As Object In PtDT.Select("", "AGEMOSDBL").CopyToDataTable.Rows
+            For Each dr As Object In RefDT.Select("", "AGEMOSDBL").CopyToDataTable.Rows
                 ' The reference age is rounded to a whole month. Because rows are sorted
                 ' ascending, only the first row of each month adds a category and points. Rows
                 ' rounding to the same month as the previous one are skipped.
@@ -237,17 +237,17 @@ Partial Class EMR_GrowthChart
                     If dr("P97").ToString() <> "" Then
                         Stemp9.AppendLine("<set value='" & Val(dr("P97").ToString()) & "' />")
                     End If
-                    ' This lookup needs every rounded reference month to lie between 0 and PtDT's
+                    ' This lookup needs every rounded reference month to lie between 0 and RefDT's
                     ' row count. Otherwise no row is found, and the call ends in the catch,
                     ' returning an empty chart.
-                    Dim tmpweight As DataRow = PtLinkDT.Select("AgeMosDbl=" & Val(Format(Val(dr("AGEMOSDBL")), "0#")), "").FirstOrDefault
+                    Dim tmpHC As DataRow = PtLinkDT.Select("AgeMosDbl=" & Val(Format(Val(dr("AGEMOSDBL")), "0#")), "").FirstOrDefault
                     ' A month with no measurement is written as an empty value. With
                     ' connectNullData='1', the patient line then bridges the gap and does not drop
                     ' to zero.
-                    If Val(tmpweight("val")) = 0 Then
+                    If Val(tmpHC("val")) = 0 Then
                         PtStemp.AppendLine("<set value='' />")
                     Else
-                        PtStemp.AppendLine("<set value='" & tmpweight("val") & "' />")
+                        PtStemp.AppendLine("<set value='" & tmpHC("val") & "' />")
                     End If
                     num = CInt(Val(Format(Val(dr("AGEMOSDBL")), "0#")))
                 End If

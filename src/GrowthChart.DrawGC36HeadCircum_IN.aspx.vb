@@ -95,10 +95,8 @@ Partial Class EMR_GrowthChart
 
                 dtTest.Rows.Add(_row1)
             Next
-            ' Despite their names, these hold the smallest and largest measured head circumference
-            ' in cm. They are used only to widen the Y axis.
-            Dim _minXaxis As Integer = 0
-            Dim _maxXaxis As Integer = 0
+            Dim _minHC As Integer = 0
+            Dim _maxHC As Integer = 0
             If dtTest.Rows.Count > 0 Then
 
                 Dim dt As New DataTable
@@ -116,14 +114,14 @@ Partial Class EMR_GrowthChart
                     rowmin = Nothing
                 End If
                 If Not IsNothing(rowmin) Then
-                    _minXaxis = Convert.ToInt32(rowmin)
+                    _minHC = Convert.ToInt32(rowmin)
                 End If
 
                 ' Here the zeros are included. If nothing was measured the maximum is 0, which
                 ' never widens the default 60 cm.
                 Dim rowmax As Object = dtTest.Compute("max(val)",
                                   String.Empty)
-                _maxXaxis = Convert.ToInt32(rowmax)
+                _maxHC = Convert.ToInt32(rowmax)
             End If
 
             Dim dtDefault As New DataTable
@@ -140,8 +138,8 @@ Partial Class EMR_GrowthChart
             ' The default axis is 30–60 cm. A lower measured value moves the bound to an even
             ' number at least 2 below it. Convert.ToInt32 rounds halves to even, so a minimum of
             ' 27 gives 13.5 → 14 → 28 − 2 = 26.
-            If _minXaxis < _MinYaxis And Not _minXaxis = 0 Then
-                _MinYaxis = Convert.ToInt32(_minXaxis / 2) * 2 - 2
+            If _minHC < _MinYaxis And Not _minHC = 0 Then
+                _MinYaxis = Convert.ToInt32(_minHC / 2) * 2 - 2
                 ' For a minimum of 1, 0.5 rounds to 0 and gives −2, which is clamped here.
                 If _MinYaxis < 0 Then
                     _MinYaxis = 0
@@ -149,8 +147,8 @@ Partial Class EMR_GrowthChart
             End If
             ' For example, a maximum of 63 gives 31.5 → 32 → 64 + 2 = 66. Both bounds stay even,
             ' so the 2 cm grid lines fall on even values.
-            If _maxXaxis > _MaxYaxis Then
-                _MaxYaxis = Convert.ToInt32(_maxXaxis / 2) * 2 + 2
+            If _maxHC > _MaxYaxis Then
+                _MaxYaxis = Convert.ToInt32(_maxHC / 2) * 2 + 2
             End If
 
             For Each _drDefault As DataRow In dtDefault.Rows

@@ -145,7 +145,7 @@ Partial Public Class EMR_GrowthChart
             Next
 
             Dim prevAge As Integer = -1
-            Dim strHealthy = "", strTrendLine = ""
+            Dim strXML = "", strTrendLine = ""
 
 
 
@@ -161,68 +161,68 @@ Partial Public Class EMR_GrowthChart
             Dim vlHt As New StringBuilder
 
 
-            Dim strGC As String
-            Dim strHealthyColor As String
+            Dim strCaption As String
+            Dim strLineColor As String
             Dim strHeightColor As String
             ' Any value other than "M" gets the female caption and colours.
             If PtSex = "M" Then
-                strGC = "Male:"
-                strHealthyColor = "#3399FF"
+                strCaption = "Male:"
+                strLineColor = "#3399FF"
                 strHeightColor = "#A60053"
             Else
-                strGC = "Female:"
-                strHealthyColor = "#EF74EF"
+                strCaption = "Female:"
+                strLineColor = "#EF74EF"
                 strHeightColor = "#61D549"
             End If
 
-            strGC = strGC & " BIRTH TO 24 MONTHS GROWTH CHART"
+            strCaption = strCaption & " BIRTH TO 24 MONTHS GROWTH CHART"
 
             'Start Height
-            strHealthy = "<graph palette='1' caption='" & strGC & "' subCaption='Height For Age Chart' showLegend='1'  hovercapbg='FFCCFF' toolTipBorder='FFFF99' divLineColor='FFFFFF' divLineAlpha='10' yaxisname='Height(cm)' xaxisname='Age(Months)' "
-            strHealthy = strHealthy & " bgcolor='FFFFFF' showShadow='1' showValues='0' canvasBgColor='FFFFFF'  showYAxisValues='0' connectNullData='1'"
-            strHealthy = strHealthy & " canvasBorderColor='FFFFFF' canvasBorderThickness='1' "
-            strHealthy = strHealthy & " canvasBaseColor='FFFFFF' zeroPlaneColor='FFFFFF' canvasBaseAlpha='10' "
-            strHealthy = strHealthy & " divLineIsDashed='0' divLineDashLen='0' divLineDashGap='0' numberPrefix='' "
-            strHealthy = strHealthy & " chartTopMargin='10' chartBottomMargin='10'  chartLeftMargin='10'  "
-            strHealthy = strHealthy & " chartRightMargin='10' useRoundEdges='1' legendBorderAlpha='1' yAxisMinValue='" & minY1 & "' yAxisMaxValue='" & maxY1 & "' showOnTop='0' >"
-            strHealthy = strHealthy & "<categories>"
+            strXML = "<graph palette='1' caption='" & strCaption & "' subCaption='Height For Age Chart' showLegend='1'  hovercapbg='FFCCFF' toolTipBorder='FFFF99' divLineColor='FFFFFF' divLineAlpha='10' yaxisname='Height(cm)' xaxisname='Age(Months)' "
+            strXML = strXML & " bgcolor='FFFFFF' showShadow='1' showValues='0' canvasBgColor='FFFFFF'  showYAxisValues='0' connectNullData='1'"
+            strXML = strXML & " canvasBorderColor='FFFFFF' canvasBorderThickness='1' "
+            strXML = strXML & " canvasBaseColor='FFFFFF' zeroPlaneColor='FFFFFF' canvasBaseAlpha='10' "
+            strXML = strXML & " divLineIsDashed='0' divLineDashLen='0' divLineDashGap='0' numberPrefix='' "
+            strXML = strXML & " chartTopMargin='10' chartBottomMargin='10'  chartLeftMargin='10'  "
+            strXML = strXML & " chartRightMargin='10' useRoundEdges='1' legendBorderAlpha='1' yAxisMinValue='" & minY1 & "' yAxisMaxValue='" & maxY1 & "' showOnTop='0' >"
+            strXML = strXML & "<categories>"
 
 
             'Line Dataset 3cm
-            newset3cm.AppendLine("<dataset seriesName='' renderAs='Line' color='" & strHealthyColor & "' showValues='0' parentYAxis='S' anchorBorderColor='" & strHealthyColor & "' anchorRadius='2' anchorBorderThickness='2'>")
+            newset3cm.AppendLine("<dataset seriesName='' renderAs='Line' color='" & strLineColor & "' showValues='0' parentYAxis='S' anchorBorderColor='" & strLineColor & "' anchorRadius='2' anchorBorderThickness='2'>")
 
             'Line Dataset 5cm
-            newset5cm.AppendLine("<dataset seriesName='' renderAs='Line' color='" & strHealthyColor & "' showValues='0' parentYAxis='S' anchorBorderColor='" & strHealthyColor & "' anchorRadius='2' anchorBorderThickness='2'>")
+            newset5cm.AppendLine("<dataset seriesName='' renderAs='Line' color='" & strLineColor & "' showValues='0' parentYAxis='S' anchorBorderColor='" & strLineColor & "' anchorRadius='2' anchorBorderThickness='2'>")
 
             'Line Dataset 10cm
-            newset10cm.AppendLine("<dataset seriesName='' renderAs='Line' color='" & strHealthyColor & "' showValues='0' parentYAxis='S' anchorBorderColor='" & strHealthyColor & "' anchorRadius='2' anchorBorderThickness='2' >")
+            newset10cm.AppendLine("<dataset seriesName='' renderAs='Line' color='" & strLineColor & "' showValues='0' parentYAxis='S' anchorBorderColor='" & strLineColor & "' anchorRadius='2' anchorBorderThickness='2' >")
 
             'Line Dataset 25cm
-            newset25cm.AppendLine("<dataset seriesName='' renderAs='Line' color='" & strHealthyColor & "' showValues='0' parentYAxis='S' anchorBorderColor='" & strHealthyColor & "' anchorRadius='2' anchorBorderThickness='2' >")
+            newset25cm.AppendLine("<dataset seriesName='' renderAs='Line' color='" & strLineColor & "' showValues='0' parentYAxis='S' anchorBorderColor='" & strLineColor & "' anchorRadius='2' anchorBorderThickness='2' >")
 
             'Line Dataset 50cm
-            newset50cm.AppendLine("<dataset seriesName='' renderAs='Line' color='" & strHealthyColor & "' showValues='0' parentYAxis='S' anchorBorderColor='" & strHealthyColor & "' anchorRadius='2' anchorBorderThickness='2' >")
+            newset50cm.AppendLine("<dataset seriesName='' renderAs='Line' color='" & strLineColor & "' showValues='0' parentYAxis='S' anchorBorderColor='" & strLineColor & "' anchorRadius='2' anchorBorderThickness='2' >")
 
             ' The upper percentile series are opened only if the reference data holds a value for
             ' them. Rows with an empty value add no set to that series.
             If (dtDefaultValue.Select("P75 is not null", "AgeMosDbl").Length > 0) Then
                 'Line Dataset 75cm
-                newset75cm.AppendLine("<dataset seriesName='' renderAs='Line' color='" & strHealthyColor & "' showValues='0' parentYAxis='S' anchorBorderColor='" & strHealthyColor & "' anchorRadius='2' anchorBorderThickness='2' >")
+                newset75cm.AppendLine("<dataset seriesName='' renderAs='Line' color='" & strLineColor & "' showValues='0' parentYAxis='S' anchorBorderColor='" & strLineColor & "' anchorRadius='2' anchorBorderThickness='2' >")
             End If
 
             If (dtDefaultValue.Select("P90 is not null", "AgeMosDbl").Length > 0) Then
                 'Line Dataset 90cm
-                newset90cm.AppendLine("<dataset seriesName='' renderAs='Line' color='" & strHealthyColor & "' showValues='0' parentYAxis='S' anchorBorderColor='" & strHealthyColor & "' anchorRadius='2' anchorBorderThickness='2' >")
+                newset90cm.AppendLine("<dataset seriesName='' renderAs='Line' color='" & strLineColor & "' showValues='0' parentYAxis='S' anchorBorderColor='" & strLineColor & "' anchorRadius='2' anchorBorderThickness='2' >")
             End If
 
             If (dtDefaultValue.Select("P95 is not null", "AgeMosDbl").Length > 0) Then
                 'Line Dataset 95cm
-                newset95cm.AppendLine("<dataset seriesName='' renderAs='Line' color='" & strHealthyColor & "' showValues='0' parentYAxis='S' anchorBorderColor='" & strHealthyColor & "' anchorRadius='2' anchorBorderThickness='2' >")
+                newset95cm.AppendLine("<dataset seriesName='' renderAs='Line' color='" & strLineColor & "' showValues='0' parentYAxis='S' anchorBorderColor='" & strLineColor & "' anchorRadius='2' anchorBorderThickness='2' >")
             End If
 
             If (dtDefaultValue.Select("P97 is not null", "AgeMosDbl").Length > 0) Then
                 'Line Dataset 97cm
-                newset97cm.AppendLine("<dataset seriesName='' renderAs='Line' color='" & strHealthyColor & "' showValues='0' parentYAxis='S' anchorBorderColor='" & strHealthyColor & "' anchorRadius='2' anchorBorderThickness='2' >")
+                newset97cm.AppendLine("<dataset seriesName='' renderAs='Line' color='" & strLineColor & "' showValues='0' parentYAxis='S' anchorBorderColor='" & strLineColor & "' anchorRadius='2' anchorBorderThickness='2' >")
             End If
 
             'Visit Line Height
@@ -241,11 +241,11 @@ Partial Public Class EMR_GrowthChart
                 If prevAge <> Val(Format(Val(drVal("AGEMOSDBL")), "0#")) Then
                     'for first category BIRTH
                     If Val(Format(Val(drVal("AGEMOSDBL")), "0#")) = 0 Then
-                        strHealthy = strHealthy & "<category Label='Birth' />"
+                        strXML = strXML & "<category Label='Birth' />"
                     Else
-                        strHealthy = strHealthy & "<category Label='" & Val(Format(Val(drVal("AGEMOSDBL")), "0#")) & "'/>"
+                        strXML = strXML & "<category Label='" & Val(Format(Val(drVal("AGEMOSDBL")), "0#")) & "'/>"
                     End If
-                    strHealthy = strHealthy & "<vLine linePosition='0'  color='" & strHealthyColor & "' Thickness='1'/>"
+                    strXML = strXML & "<vLine linePosition='0'  color='" & strLineColor & "' Thickness='1'/>"
                     newset3cm.AppendLine("<set value='" & Val(drVal("P3").ToString) & "' />")
                     newset5cm.AppendLine("<set value='" & Val(drVal("P5").ToString) & "' />")
                     newset10cm.AppendLine("<set value='" & Val(drVal("P10").ToString) & "' />")
@@ -274,7 +274,7 @@ Partial Public Class EMR_GrowthChart
                     prevAge = Val(Format(Val(drVal("AGEMOSDBL")), "0#"))
                 End If
             Next
-            strHealthy = strHealthy & "</categories>"
+            strXML = strXML & "</categories>"
             newset3cm.AppendLine("</dataset>")
             newset5cm.AppendLine("</dataset>")
             newset10cm.AppendLine("</dataset>")
@@ -296,24 +296,24 @@ Partial Public Class EMR_GrowthChart
             End If
             vlHt.AppendLine("</dataset>")
 
-            strHealthy = strHealthy & newset3cm.ToString
-            strHealthy = strHealthy & newset5cm.ToString
-            strHealthy = strHealthy & newset10cm.ToString
-            strHealthy = strHealthy & newset25cm.ToString
-            strHealthy = strHealthy & newset50cm.ToString
+            strXML = strXML & newset3cm.ToString
+            strXML = strXML & newset5cm.ToString
+            strXML = strXML & newset10cm.ToString
+            strXML = strXML & newset25cm.ToString
+            strXML = strXML & newset50cm.ToString
             If newset75cm.ToString() <> "" Then
-                strHealthy = strHealthy & newset75cm.ToString
+                strXML = strXML & newset75cm.ToString
             End If
             If newset90cm.ToString() <> "" Then
-                strHealthy = strHealthy & newset90cm.ToString
+                strXML = strXML & newset90cm.ToString
             End If
             If newset95cm.ToString() <> "" Then
-                strHealthy = strHealthy & newset95cm.ToString
+                strXML = strXML & newset95cm.ToString
             End If
             If newset97cm.ToString() <> "" Then
-                strHealthy = strHealthy & newset97cm.ToString
+                strXML = strXML & newset97cm.ToString
             End If
-            strHealthy = strHealthy & vlHt.ToString
+            strXML = strXML & vlHt.ToString
 
 
             'Horizontal trendline
@@ -321,12 +321,12 @@ Partial Public Class EMR_GrowthChart
             ' The lower and upper bounds are always multiples of 5, so a line falls exactly on
             ' each bound. Each value gets two lines, the second one labelled on the right.
             For yAxis As Integer = minY1 To maxY1 Step YInter
-                strTrendLine = strTrendLine & "<line displayvalue='" & yAxis & " cm' startvalue='" & yAxis & "' color='" & strHealthyColor & "' showOnTop='0' thickness='1' isTrendZone='2'/>"
-                strTrendLine = strTrendLine & "<line displayvalue='" & yAxis & " cm' startvalue='" & yAxis & "' color='" & strHealthyColor & "' showOnTop='0' Thickness='1' isTrendZone='2' valueonright='1' showbelow='1' />"
+                strTrendLine = strTrendLine & "<line displayvalue='" & yAxis & " cm' startvalue='" & yAxis & "' color='" & strLineColor & "' showOnTop='0' thickness='1' isTrendZone='2'/>"
+                strTrendLine = strTrendLine & "<line displayvalue='" & yAxis & " cm' startvalue='" & yAxis & "' color='" & strLineColor & "' showOnTop='0' Thickness='1' isTrendZone='2' valueonright='1' showbelow='1' />"
             Next
             strTrendLine = strTrendLine & "</trendlines>"
 
-            strHealthy = strHealthy & strTrendLine
+            strXML = strXML & strTrendLine
 
             Dim strStyle3 As String = ""
 
@@ -341,11 +341,11 @@ Partial Public Class EMR_GrowthChart
             strStyle3 = strStyle3 & "<apply toObject='trendlines' styles='MyYScaleAnim' />"
             strStyle3 = strStyle3 & "</application>"
             strStyle3 = strStyle3 & "</styles>"
-            strHealthy = strHealthy & strStyle3
+            strXML = strXML & strStyle3
 
 
-            strHealthy = strHealthy & "</graph>"
-            Return strHealthy
+            strXML = strXML & "</graph>"
+            Return strXML
 
         Catch ex As Exception
             ' Every failure ends here, so callers must treat an empty string as no chart.

@@ -160,7 +160,7 @@ Partial Class EMR_GrowthChart
             Dim MonthCountLast As Integer = -1
             mReturnText = ""
 
-            Dim redLine As New StringBuilder
+            Dim trend_lines As New StringBuilder
             Dim lip3 As New StringBuilder
             Dim lip5 As New StringBuilder
             Dim lip10 As New StringBuilder
@@ -174,31 +174,31 @@ Partial Class EMR_GrowthChart
             Dim lipIN15 As New StringBuilder
             Dim lipIN85 As New StringBuilder
             Dim lipIN99 As New StringBuilder
-            Dim STR_P50 As New StringBuilder
+            Dim patient_series As New StringBuilder
 
             Dim sex_color As String
-            Dim series_name As String
+            Dim chart_caption As String
 
-            Dim previous_major_time_line_xaxis_min As String
+            Dim patient_color As String
             ' Any PtSex other than "M" gets the female caption and colours.
             If PtSex = "M" Then
-                series_name = "Male:"
+                chart_caption = "Male:"
                 sex_color = "#3399FF"
-                previous_major_time_line_xaxis_min = "#A60053"
+                patient_color = "#A60053"
 
             Else
-                series_name = "Female:"
+                chart_caption = "Female:"
                 sex_color = "#EF74EF"
-                previous_major_time_line_xaxis_min = "#61D549"
+                patient_color = "#61D549"
             End If
             If Type <> "" AndAlso Type = "IN" Then
-                series_name = series_name + " BIRTH TO 60 MONTHS WHO GROWTH CHART"
+                chart_caption = chart_caption + " BIRTH TO 60 MONTHS WHO GROWTH CHART"
             Else
-                series_name = series_name + " BIRTH TO 36 MONTHS CDC US GROWTH CHART"
+                chart_caption = chart_caption + " BIRTH TO 36 MONTHS CDC US GROWTH CHART"
             End If
             ' showYAxisValues='0' hides the axis numbers; the cm and inch trendlines added later
             ' supply the scale instead.
-            mReturnText = "<graph palette='1' caption='" & series_name & "' subCaption='Height For Age Chart' showLegend='1' " & _
+            mReturnText = "<graph palette='1' caption='" & chart_caption & "' subCaption='Height For Age Chart' showLegend='1' " & _
                                 " hovercapbg='FFCCFF' toolTipBorder='FFFF99' divLineColor='FFFFFF' divLineAlpha='10' yaxisname='Height(cm)' xaxisname='Age(Months)' "
             mReturnText = mReturnText & " bgcolor='FFFFFF' showShadow='1' showValues='0' canvasBgColor='FFFFFF' " & _
                                         " showYAxisValues='0' connectNullData='1'"
@@ -259,7 +259,7 @@ Partial Class EMR_GrowthChart
 
             ' The patient's own readings use the second colour chosen by sex, so they stand apart
             ' from the reference curves drawn in sex_color.
-            STR_P50.AppendLine("<dataset seriesName='Height' renderAs='Line' color='" & previous_major_time_line_xaxis_min & "' showValues='0' parentYAxis='S' anchorBorderColor='" & previous_major_time_line_xaxis_min & "' anchorRadius='2' anchorBorderThickness='2'>")
+            patient_series.AppendLine("<dataset seriesName='Height' renderAs='Line' color='" & patient_color & "' showValues='0' parentYAxis='S' anchorBorderColor='" & patient_color & "' anchorRadius='2' anchorBorderThickness='2'>")
 
             Dim dt1 As New DataTable
             dt1 = dtValuesResult.Select("", "AgeMosDbl").CopyToDataTable
@@ -426,12 +426,12 @@ Partial Class EMR_GrowthChart
                     ' get no patient point. The > 0 test skips the zero placeholders.
                     Dim drResult As DataRow = (From x In dtResult.Select("AgeMosDbl=" & Val(Format(Val(drr("AGEMOSDBL")), "0#")), "")).FirstOrDefault
                     If drResult IsNot Nothing AndAlso Not IsDBNull(drResult.Item("val")) AndAlso Not String.IsNullOrEmpty(drResult.Item("val")) AndAlso Val(drResult.Item("val")) > 0 Then
-                        STR_P50.AppendLine("<set value='" & drResult.Item("val") & "' />")
+                        patient_series.AppendLine("<set value='" & drResult.Item("val") & "' />")
                     Else
                         ' An empty value leaves a gap for a month without a reading.
                         ' connectNullData='1' in the graph attributes draws the line straight
                         ' across such gaps.
-                        STR_P50.AppendLine("<set value='' />")
+                        patient_series.AppendLine("<set value='' />")
                     End If
                     MonthCountLast = Val(Format(Val(drr("AGEMOSDBL")), "0#"))
                 End If
@@ -460,7 +460,7 @@ Partial Class EMR_GrowthChart
             End If
             lip95.AppendLine("</dataset>")
             lip97.AppendLine("</dataset>")
-            STR_P50.AppendLine("</dataset>")
+            patient_series.AppendLine("</dataset>")
 
 
             '------
@@ -499,23 +499,23 @@ Partial Class EMR_GrowthChart
                     mReturnText = mReturnText + lipIN99.ToString()
                 End If
             End If
-            mReturnText = mReturnText + STR_P50.ToString()
-            redLine.AppendLine("<trendlines>")
+            mReturnText = mReturnText + patient_series.ToString()
+            trend_lines.AppendLine("<trendlines>")
 
             ' One guide line is drawn every 5 cm from YMinValue to YMaxValue inclusive. Each step
             ' writes three trendlines at the same height: a cm label on the left, a cm label on
             ' the right, and an inch label. For example, 100 cm × 0.3937 = 39.37, which rounds to
             ' 39 in.
             For j As Integer = YMinValue To YMaxValue Step YIntervals
-                redLine.AppendLine("<line displayvalue='" & j & " cm' " & _
+                trend_lines.AppendLine("<line displayvalue='" & j & " cm' " & _
                                                            "startvalue='" & j & "' " & _
                                                            "color='" & sex_color & "' showOnTop='0' thickness='1' isTrendZone='2'/>")
-                redLine.AppendLine("<line displayvalue='" & j & " cm' " & "startvalue='" & j & "' color='" & sex_color & "' showOnTop='0' Thickness='1' isTrendZone='2' valueonright='1' showbelow='1' />")
-                redLine.AppendLine("<line displayvalue='" & Math.Round(Val(j * 0.3937), 0) & " in________' " & "startvalue='" & j & "' color='" & sex_color & "' showOnTop='1' Thickness='1'  isTrendZone='1'/>")
+                trend_lines.AppendLine("<line displayvalue='" & j & " cm' " & "startvalue='" & j & "' color='" & sex_color & "' showOnTop='0' Thickness='1' isTrendZone='2' valueonright='1' showbelow='1' />")
+                trend_lines.AppendLine("<line displayvalue='" & Math.Round(Val(j * 0.3937), 0) & " in________' " & "startvalue='" & j & "' color='" & sex_color & "' showOnTop='1' Thickness='1'  isTrendZone='1'/>")
             Next
-            redLine.AppendLine("</trendlines>")
+            trend_lines.AppendLine("</trendlines>")
 
-            mReturnText = mReturnText + redLine.ToString()
+            mReturnText = mReturnText + trend_lines.ToString()
 
             Dim styleTxt As String = ""
             styleTxt = "<styles>"

@@ -26,10 +26,10 @@ Partial Class EMR_GrowthChart
         Try
             Dim objGrowth As New Cylaza.Sysatro.CAS.Domain.GrowthChartBLL
             Dim dtPt As New DataTable
-            Dim dtPtDOB As Date = Nothing
+            Dim PtDOB As Date = Nothing
             dtPt = objGrowth.GetPatientDOBAndSex(Ptno)
             ' With no patient row, Rows(0) throws, so the caller gets "".
-            GenFunc.ConvertToDate(dtPt.Rows(0).Item("PtDob"), dtPtDOB, "dd/MM/yyyy")
+            GenFunc.ConvertToDate(dtPt.Rows(0).Item("PtDob"), PtDOB, "dd/MM/yyyy")
             '-------------------------------------------------------------------
             Dim dtWeight36 As New DataTable
             dtWeight36 = objGrowth.GetPatient36Weight(Ptno)
@@ -44,8 +44,8 @@ Partial Class EMR_GrowthChart
                 ' 30 or 31 always loses a month. Example: born 30/03/2020, weighed 05/2021 gives
                 ' 12 + 2 = 14, then 13.
                 GenFunc.ConvertToDate(28 & "/" & dr.Item("mon") & "/" & dr.Item("yr"), dtMeasured, "dd/MM/yyyy")
-                Dim ageInMnth As Integer = ((dtMeasured.Year - dtPtDOB.Year) * 12) + (dtMeasured.Month - dtPtDOB.Month)
-                If (dtPtDOB.Day > dtMeasured.Day) Then
+                Dim ageInMnth As Integer = ((dtMeasured.Year - PtDOB.Year) * 12) + (dtMeasured.Month - PtDOB.Month)
+                If (PtDOB.Day > dtMeasured.Day) Then
                     dr.Item("AgeMnth") = ageInMnth - 1
                 Else
                     dr.Item("AgeMnth") = ageInMnth
@@ -113,7 +113,7 @@ Partial Class EMR_GrowthChart
             colToAgeMosInDouble.DataType = Type.GetType("System.Double")
             dtDefVal36.Columns.Add(colToAgeMosInDouble)
 
-            Dim coeffMul3 As Integer = 1
+            Dim yInterval As Integer = 1
 
             If minWeight36 < defaultMin36 And minWeight36 <> 0 Then
                 defaultMin36 = minWeight36
@@ -125,21 +125,21 @@ Partial Class EMR_GrowthChart
             If maxWeight36 > defaultMax36 Then
                 defaultMax36 = maxWeight36
             End If
-            Dim i28 As Integer
+            Dim kgValue As Integer
 
             For Each drRow As DataRow In dtDefVal36.Rows
                 drRow("AGEMOSDBL") = Val(drRow("AGEMOS"))
             Next
 
             ' Starts at -1 so the month-0 (Birth) row is never treated as a repeat.
-            Dim prevWeight As Integer = -1
+            Dim prevMonth As Integer = -1
             Dim sRetWeightGC As String = ""
 
             Dim sTrendlines As String = ""
             Dim set0, set1, set2, set3, set4, set5, set6 As StringBuilder
             Dim set7, set8 As StringBuilder
             Dim sRetWeight As StringBuilder
-            Dim lineColor, sex As String
+            Dim lineColor, sCaption As String
             Dim sexColor As String
             set0 = New StringBuilder
             set1 = New StringBuilder
@@ -153,18 +153,18 @@ Partial Class EMR_GrowthChart
             sRetWeight = New StringBuilder
             ' Any value other than "M" gets the female caption and colours.
             If PtSex = "M" Then
-                sex = "Male:"
+                sCaption = "Male:"
                 lineColor = "#3399FF"
                 sexColor = "#A60053"
             Else
-                sex = "Female:"
+                sCaption = "Female:"
                 lineColor = "#EF74EF"
                 sexColor = "#61D549"
             End If
 
             'Add 36 Month Line
-            sex = sex & " BIRTH TO 24 MONTHS GROWTH CHART"
-            sRetWeightGC = "<graph palette='1' caption='" & sex & "' subCaption='Weight For Age Chart' showLegend='1'  hovercapbg='FFCCFF' toolTipBorder='FFFF99' divLineColor='FFFFFF' divLineAlpha='10' yaxisname='Weight' xaxisname='Age(Months)' "
+            sCaption = sCaption & " BIRTH TO 24 MONTHS GROWTH CHART"
+            sRetWeightGC = "<graph palette='1' caption='" & sCaption & "' subCaption='Weight For Age Chart' showLegend='1'  hovercapbg='FFCCFF' toolTipBorder='FFFF99' divLineColor='FFFFFF' divLineAlpha='10' yaxisname='Weight' xaxisname='Age(Months)' "
             sRetWeightGC &= " bgcolor='FFFFFF' showShadow='1' showValues='0' canvasBgColor='FFFFFF'  showYAxisValues='0' connectNullData='1'"
             sRetWeightGC &= " canvasBorderColor='FFFFFF' canvasBorderThickness='1' "
             sRetWeightGC &= " canvasBaseColor='FFFFFF' zeroPlaneColor='FFFFFF' canvasBaseAlpha='10' "
@@ -203,7 +203,7 @@ Partial Class EMR_GrowthChart
                 ' Ages are rounded to whole months and compared with the last month emitted. Only
                 ' the first reference row of each month adds a category and points, which keeps
                 ' every series the same length as the category list.
-                If prevWeight <> Val(Format(Val(drRw("AGEMOSDBL")), "0#")) Then
+                If prevMonth <> Val(Format(Val(drRw("AGEMOSDBL")), "0#")) Then
                     If Val(Format(Val(drRw("AGEMOSDBL")), "0#")) = 0 Then
                         sRetWeightGC = sRetWeightGC & "<category Label='Birth' />"
                     Else
@@ -259,7 +259,7 @@ Partial Class EMR_GrowthChart
                         sRetWeight.AppendLine("<set value='" & dr("val") & "' />")
                     End If
 
-                    prevWeight = CInt(Val(Format(Val(drRw("AGEMOSDBL")), "0#")))
+                    prevMonth = CInt(Val(Format(Val(drRw("AGEMOSDBL")), "0#")))
                 End If
             Next
             sRetWeightGC = sRetWeightGC & "</categories>"
@@ -305,9 +305,9 @@ Partial Class EMR_GrowthChart
 
             ' Two guide lines are drawn per kilogram from the axis minimum to the maximum
             ' inclusive, one labelled on each side. Example: 0 to 16 gives 17 values and 34 lines.
-            For i28 = defaultMin36 To defaultMax36 Step coeffMul3
-                sTrendlines += "<line  displayvalue='" & i28 & " kg' startvalue='" & i28 & "' color='" & lineColor & "' showOnTop='0' thickness='1' isTrendZone='1'/>"
-                sTrendlines += "<line  displayvalue='" & i28 & " kg' startvalue='" & i28 & "' color='" & lineColor & "' showOnTop='0' Thickness='1' isTrendZone='2' valueonright='1' showbelow='1' />"
+            For kgValue = defaultMin36 To defaultMax36 Step yInterval
+                sTrendlines += "<line  displayvalue='" & kgValue & " kg' startvalue='" & kgValue & "' color='" & lineColor & "' showOnTop='0' thickness='1' isTrendZone='1'/>"
+                sTrendlines += "<line  displayvalue='" & kgValue & " kg' startvalue='" & kgValue & "' color='" & lineColor & "' showOnTop='0' Thickness='1' isTrendZone='2' valueonright='1' showbelow='1' />"
             Next
 
             sTrendlines &= "</trendlines>"

@@ -21,25 +21,25 @@ Partial Class EMR_GrowthChart
         Try
             Dim obj As New Cylaza.Sysatro.CAS.Domain.GrowthChartBLL()
 
-            Dim PtDOB As New DataTable
+            Dim dtPtDOB As New DataTable
 
             Dim ptDob1 As Date = New Date()
             Dim strGraphCaption As String
             Dim gc As New DataTable
 
-            PtDOB = obj.GetPatientDOBAndSex(Ptno)
+            dtPtDOB = obj.GetPatientDOBAndSex(Ptno)
 
             ' When no patient row comes back, gc stays an empty table. Every year then becomes 0,
             ' and only the reference curves are drawn.
-            If PtDOB IsNot Nothing AndAlso PtDOB.Rows.Count > 0 Then
-                If Not IsDBNull(PtDOB.Rows(0)("PtDob")) Then
-                    gen.ConvertToDate(CStr(PtDOB.Rows(0)("PtDob")), ptDob1, "dd/MM/yyyy")
+            If dtPtDOB IsNot Nothing AndAlso dtPtDOB.Rows.Count > 0 Then
+                If Not IsDBNull(dtPtDOB.Rows(0)("PtDob")) Then
+                    gen.ConvertToDate(CStr(dtPtDOB.Rows(0)("PtDob")), ptDob1, "dd/MM/yyyy")
                 Else
-                    ptDob1 = Date.Now.Date.AddYears(-Val(PtDOB.Rows(0)("PtYrs")))
+                    ptDob1 = Date.Now.Date.AddYears(-Val(dtPtDOB.Rows(0)("PtYrs")))
                 End If
-                gc = obj.GetPatient2To20Height(Ptno, PtDOB, Type)
+                gc = obj.GetPatient2To20Height(Ptno, dtPtDOB, Type)
 
-            End If 'If PtDOB.Rows.Count > 0 Then
+            End If 'If dtPtDOB.Rows.Count > 0 Then
 
             Dim colAgeYr As System.Data.DataColumn
             colAgeYr = New DataColumn("AgeYr")
@@ -47,13 +47,13 @@ Partial Class EMR_GrowthChart
             gc.Columns.Add(colAgeYr)
             If Not gc Is Nothing AndAlso gc.Rows.Count > 0 Then
                 For Each dr As DataRow In gc.Rows
-                    Dim sum As Double
+                    Dim ageYears As Double
 
                     ' Age is the calendar-year difference, not completed years. For example, a
                     ' birth date of 15/11/2015 and a measurement year of 2020 give AgeYr 5,
                     ' although the child is still 4 then.
-                    sum = Val(dr("yr")) - ptDob1.Year ' comaparsion of yr base
-                    dr("AgeYr") = sum
+                    ageYears = Val(dr("yr")) - ptDob1.Year ' comaparsion of yr base
+                    dr("AgeYr") = ageYears
                 Next
             End If
             Dim gcActual As New DataTable
@@ -71,13 +71,13 @@ Partial Class EMR_GrowthChart
             Dim j As Integer
             ' The range is inclusive: 2–20 gives 19 yearly rows, and IN 5–18 gives 14. Only an
             ' exact "IN" switches to the narrower range.
-            Dim _AgeFrom_AgeTrunc As Integer = 2
-            Dim _AgeTo_AgeTrunc As Integer = 20
+            Dim ageFrom As Integer = 2
+            Dim ageTo As Integer = 20
             If Type = "IN" Then
-                _AgeFrom_AgeTrunc = 5
-                _AgeTo_AgeTrunc = 18
+                ageFrom = 5
+                ageTo = 18
             End If
-            For j = _AgeFrom_AgeTrunc To _AgeTo_AgeTrunc
+            For j = ageFrom To ageTo
                 r = gcActual.NewRow
                 r.Item("AgeMosDbl") = j
                 ' If several measurements fall in the same calendar year, only the first row

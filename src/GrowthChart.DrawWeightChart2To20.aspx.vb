@@ -116,19 +116,19 @@ Partial Class EMR_GrowthChart
             Dim _Strcolor As String
             Dim _WeightDigitColor As String
 
-            Dim Sex As String
+            Dim Caption As String
             If PtSex = "M" Then
-                Sex = "Male:"
+                Caption = "Male:"
                 _Strcolor = "#3399FF"
                 _WeightDigitColor = "#A60053"
             Else
-                Sex = "Female:"
+                Caption = "Female:"
                 _Strcolor = "#EF74EF"
                 _WeightDigitColor = "#61D549"
             End If
-            Sex = Sex & " 2 To 20 GROWTH CHART"
+            Caption = Caption & " 2 To 20 GROWTH CHART"
             Dim strXML As String
-            strXML = "<graph palette='1' caption='" + Sex + "' subCaption='Weight for Age Chart'  showLegend='1'  hovercapbg='FFCCFF' toolTipBorder='FFFF99' divLineColor='FFFFFF' divLineAlpha='10' yaxisname='Weight' xaxisname='Age(Years)' "
+            strXML = "<graph palette='1' caption='" + Caption + "' subCaption='Weight for Age Chart'  showLegend='1'  hovercapbg='FFCCFF' toolTipBorder='FFFF99' divLineColor='FFFFFF' divLineAlpha='10' yaxisname='Weight' xaxisname='Age(Years)' "
             strXML = strXML + " bgcolor='FFFFFF' showShadow='1' showValues='0' canvasBgColor='FFFFFF'  showYAxisValues='0' connectNullData='1'"
             strXML = strXML + " canvasBorderColor='FFFFFF' canvasBorderThickness='1' "
             strXML = strXML + " canvasBaseColor='FFFFFF' zeroPlaneColor='FFFFFF' canvasBaseAlpha='10' "

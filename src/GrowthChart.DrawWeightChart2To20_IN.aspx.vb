@@ -115,7 +115,7 @@ Partial Class EMR_GrowthChart
             Dim dtCDC = New DataTable
             dtCDC = objGC.GetDefaultValueGC2To20WeightForAge(PtSex, Type)
 
-            Dim T As Integer = 0
+            Dim minScale As Integer = 0
             ' Default top of the Y axis in kg. It is raised only when a recorded weight goes above
             ' it.
             Dim maxScale As Integer = 110
@@ -142,34 +142,34 @@ Partial Class EMR_GrowthChart
             Dim sbP97 As New StringBuilder
             Dim sbChartDataForWeight As New StringBuilder
 
-            Dim strGender As String
+            Dim strCaption As String
             Dim strColor As String
             Dim strColorPt As String
             If PtSex = "M" Then
-                strGender = "Male:"
+                strCaption = "Male:"
                 strColor = "#3399FF"
                 strColorPt = "#A60053" 'Pink colour
             Else
-                strGender = "Female:"
+                strCaption = "Female:"
                 strColor = "#EF74EF"
                 strColorPt = "#61D549"
             End If
 
             If Type = "IN" Then
-                strGender = strGender + " 5 To 18 IAP GROWTH CHART"
+                strCaption = strCaption + " 5 To 18 IAP GROWTH CHART"
             Else
-                strGender = strGender + " 2 To 20 CDC US GROWTH CHART"
+                strCaption = strCaption + " 2 To 20 CDC US GROWTH CHART"
             End If
 
-            strChart = "<graph palette='1' caption='" & strGender & "' subCaption='Weight for Age Chart'  showLegend='1'  hovercapbg='FFCCFF' toolTipBorder='FFFF99' divLineColor='FFFFFF' divLineAlpha='10' yaxisname='Weight' xaxisname='Age(Years)' "
+            strChart = "<graph palette='1' caption='" & strCaption & "' subCaption='Weight for Age Chart'  showLegend='1'  hovercapbg='FFCCFF' toolTipBorder='FFFF99' divLineColor='FFFFFF' divLineAlpha='10' yaxisname='Weight' xaxisname='Age(Years)' "
             strChart &= " bgcolor='FFFFFF' showShadow='1' showValues='0' canvasBgColor='FFFFFF'  showYAxisValues='0' connectNullData='1'"
             strChart &= " canvasBorderColor='FFFFFF' canvasBorderThickness='1' "
             strChart &= " canvasBaseColor='FFFFFF' zeroPlaneColor='FFFFFF' canvasBaseAlpha='10' "
             strChart &= " divLineIsDashed='0' divLineDashLen='0' divLineDashGap='0' numberPrefix='' "
             strChart &= " chartTopMargin='10' chartBottomMargin='10'  chartLeftMargin='10'  "
-            ' The Y axis range uses the same T and maxScale as the grid-line loop, so the lines
+            ' The Y axis range uses the same minScale and maxScale as the grid-line loop, so the lines
             ' span the full axis.
-            strChart &= " chartRightMargin='10' useRoundEdges='1' legendBorderAlpha='1'  yAxisMinValue='" & T & "' yAxisMaxValue='" & maxScale & "' showOnTop='0' >"
+            strChart &= " chartRightMargin='10' useRoundEdges='1' legendBorderAlpha='1'  yAxisMinValue='" & minScale & "' yAxisMaxValue='" & maxScale & "' showOnTop='0' >"
             strChart += "<categories>"
             sbP03.AppendLine("<dataset renderAs='Line' color='" & strColor & "' showValues='0' parentYAxis='S' anchorBorderColor='" & strColor & "' anchorRadius='2' anchorBorderThickness='2'>")
             sbP10.AppendLine("<dataset  renderAs='Line' color='" & strColor & "' showValues='0' parentYAxis='S' anchorBorderColor='" & strColor & "' anchorRadius='2' anchorBorderThickness='2'>")
@@ -262,7 +262,7 @@ Partial Class EMR_GrowthChart
             ' Every 5 kg from 0 through maxScale inclusive; the default of 110 gives 23 steps.
             ' Each step emits three lines at the same value: a kg label, an lb label, and a kg
             ' label on the right.
-            For K As Integer = T To maxScale Step SpaceBetweenLines
+            For K As Integer = minScale To maxScale Step SpaceBetweenLines
                 trendlines &= "<line  displayvalue='" & K & " kg' startvalue='" & K & "' color='" & strColor & "' showOnTop='0' thickness='1' isTrendZone='1'/>"
                 ' 1 kg = 2.2046 lb, rounded to whole pounds. For example, 5 kg gives 11 lb and 50
                 ' kg gives 110 lb.

@@ -35,13 +35,11 @@ Partial Class EMR_GrowthChart
             Dim dcAgeYr As New DataColumn("AgeYr")
             dcAgeYr.DataType = Type.GetType("System.Double")
             dtPatient2To20BMI.Columns.Add(dcAgeYr)
-            Dim AgeYrTest As Double = 0
             For Each dr As DataRow In dtPatient2To20BMI.Rows
                 ' Age is the measurement's calendar year minus the birth year, so a reading in
                 ' 2015 for a child born in 2010 gets 5 whatever the months. Val gives 0 for a
                 ' non-numeric year.
-                AgeYrTest = Val(dr("yr")) - PtDOB.Year
-                dr("AgeYr") = AgeYrTest
+                dr("AgeYr") = Val(dr("yr")) - PtDOB.Year
             Next
             Dim dtDefaultValue As New DataTable
             dtDefaultValue = GrowthChartBLL.GetDefaultValueGC2To20BMIForAge(PtSex, "US")
@@ -185,7 +183,7 @@ Partial Class EMR_GrowthChart
                         If Val(PtRow("val")) = 0 Then
                             ' An empty value leaves a gap, which connectNullData='1' in the header
                             ' bridges with a line.
-                            strDataSetBMI.AppendLine("<set value='" & "" & "' />")
+                            strDataSetBMI.AppendLine("<set value='' />")
                         Else
                             strDataSetBMI.AppendLine("<set value='" & PtRow("val") & "' />")
                         End If

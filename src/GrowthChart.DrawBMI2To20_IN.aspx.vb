@@ -51,8 +51,7 @@ Partial Public Class EMR_GrowthChart
                     For Each dr As DataRow In dt.Rows
                         ' Age is a whole-year difference that ignores the birth month, e.g. yr
                         ' 2015 with a birth year of 2010 gives 5.
-                        Dim AgeYear As Double = Val(dr.Item("yr")) - DOB.Year
-                        dr.Item("AgeYr") = AgeYear
+                        dr.Item("AgeYr") = Val(dr.Item("yr")) - DOB.Year
                     Next
                 End If
             End If

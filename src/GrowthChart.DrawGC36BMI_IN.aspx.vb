@@ -244,12 +244,10 @@ Partial Class EMR_GrowthChart
             ' curves.
             sbBMI.AppendLine("<dataset seriesName='BMI' renderAs='Line' color='" & SexCoolorCodeBMI & "' showValues='0' parentYAxis='S' anchorBorderColor='" & SexCoolorCodeBMI & "' anchorRadius='2' anchorBorderThickness='2'>")
 
-            Dim SortedHeaderLength As New DataTable
             ' The Select with "LENGTHCMDBL" as sort key orders rows numerically, so rows with the
             ' same whole centimetre sit next to each other. The loop below relies on that to emit
             ' one category per centimetre. If the reference table has no rows, CopyToDataTable
             ' throws and the method returns an empty string.
-            SortedHeaderLength = dtGCBMI.Select("", "LENGTHCMDBL").CopyToDataTable
             For Each drLength In dtGCBMI.Select("", "LENGTHCMDBL").CopyToDataTable.Rows
                 ' intIndex starts at -1, which no rounded length can equal, so the first row
                 ' always opens a category. Later rows with the same rounded length are skipped and
@@ -507,7 +505,7 @@ Partial Class EMR_GrowthChart
                 trendlinesxml = trendlinesxml & "<line displayvalue='" & i & " kg'  startvalue='" & i & "' color='" & SexCoolorCode & "' showOnTop='0' Thickness='1' isTrendZone='1' valueonright='1' showbelow='1' />"
                 ' 1 kg is about 2.2046 lb. For example, 10 kg gives 22.046, shown as 22 lb, and 5
                 ' kg gives 11.023, shown as 11 lb.
-                trendlinesxml = trendlinesxml & "<line displayvalue='" & Math.Round(Val(i * 2.2046)) & " lb________' startvalue='" & i & "' color='" & SexCoolorCode & "' showOnTop='0' thickness='1' isTrendZone='1'/>"
+                trendlinesxml = trendlinesxml & "<line displayvalue='" & Math.Round(i * 2.2046) & " lb________' startvalue='" & i & "' color='" & SexCoolorCode & "' showOnTop='0' thickness='1' isTrendZone='1'/>"
             Next
             trendlinesxml = trendlinesxml & "</trendlines>"
             html1 = html1 & trendlinesxml

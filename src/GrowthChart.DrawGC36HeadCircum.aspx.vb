@@ -46,7 +46,7 @@ Partial Class EMR_GrowthChart
                 ' Each measurement is dated the 28th of its month and year, and age is counted in
                 ' whole months since birth, less one when the birth day is later than the 28th.
                 ' Example: born 30/01/2020 and measured in 3/2020 gives (0*12+3)-1 = 2, then 1.
-                GenFun.ConvertToDate(CStr(28 & "/" & DR("mon") & "/" & DR("yr")), Resultdate, "dd/MM/yyyy")
+                GenFun.ConvertToDate(28 & "/" & DR("mon") & "/" & DR("yr"), Resultdate, "dd/MM/yyyy")
                 Dim MnthCount As Integer = (((Resultdate.Year - Begindate.Year) * 12) + Resultdate.Month) - Begindate.Month
                 If Begindate.Day > Resultdate.Day Then
                     DR("AgeMnth") = MnthCount - 1
@@ -201,8 +201,6 @@ Partial Class EMR_GrowthChart
                 Stemp9.AppendLine("<dataset seriesName='' renderAs='Line' color='" & fontColor & "' showValues='0' parentYAxis='S' anchorBorderColor='" & fontColor & "' anchorRadius='2' anchorBorderThickness='2' >")
             End If
             PtStemp.AppendLine("<dataset seriesName='Head Circumference' renderAs='Line' color='" & fontColorCanvas & "' showValues='0' parentYAxis='S' anchorBorderColor='" & fontColorCanvas & "' anchorRadius='2' anchorBorderThickness='2'>")
-            Dim CopyPtDT As New DataTable
-            CopyPtDT = RefDT.Select("", "AGEMOSDBL").CopyToDataTable
 
             ' If the reference table has no rows, CopyToDataTable throws and the chart comes back
             ' empty.

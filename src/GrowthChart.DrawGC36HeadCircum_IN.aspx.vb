@@ -49,7 +49,7 @@ Partial Class EMR_GrowthChart
                     Dim _PtDt As Date
                     ' Each measurement is dated the 28th of its month, a day every month has. Ages
                     ' are then in completed months.
-                    _GenFunction.ConvertToDate(CStr(28) & "/" & _row("mon") & "/" & _row("yr"), _PtDt, "dd/MM/yyyy")
+                    _GenFunction.ConvertToDate(28 & "/" & _row("mon") & "/" & _row("yr"), _PtDt, "dd/MM/yyyy")
                     Dim _Age As Integer = (((_PtDt.Year - _PtDob.Year) * 12) + _PtDt.Month - _PtDob.Month)
                     ' A birth day after the 28th means that month is not yet complete. For
                     ' example, born 30/01/2020 and measured 03/2021 gives 12 + 3 − 1 = 14, minus 1
@@ -234,8 +234,6 @@ Partial Class EMR_GrowthChart
             strP97.AppendLine("<dataset seriesName='' renderAs='Line' color='" & colorAxis & "' showValues='0' parentYAxis='S' anchorBorderColor='" & colorAxis & "' anchorRadius='2' anchorBorderThickness='2'>")
             srHC.AppendLine("<dataset seriesName='Head Circumference' renderAs='Line' color='" & colorTtlAxis & "' showValues='0' parentYAxis='S' anchorBorderColor='" & colorTtlAxis & "' anchorRadius='2' anchorBorderThickness='2'>")
 
-            Dim dtNew2 As New DataTable
-            dtNew2 = dtDefault.Select("", "AGEMOSDBL").CopyToDataTable
 
             ' Each whole month, after "0#" formatting, yields one category. Further reference rows
             ' that round to the same month are skipped. Every kept row appends exactly one set to
@@ -343,7 +341,7 @@ Partial Class EMR_GrowthChart
 
                 XMLStyle = XMLStyle & "<line  displayvalue='" & i & " cm' startvalue='" & i & "' color='" & colorAxis & "' showOnTop='0' Thickness='1' isTrendZone='1' valueonright='1' showbelow='1' />"
 
-                XMLStyle = XMLStyle & "<line displayvalue='" & Math.Round(Val(i * 0.3937), 0) & " in________' startvalue='" & i & "' color='" & colorAxis & "' showOnTop='1' Thickness='1'  isTrendZone='1'/>"
+                XMLStyle = XMLStyle & "<line displayvalue='" & Math.Round(i * 0.3937, 0) & " in________' startvalue='" & i & "' color='" & colorAxis & "' showOnTop='1' Thickness='1'  isTrendZone='1'/>"
 
             Next
             XMLStyle = XMLStyle & "</trendlines>"

@@ -228,9 +228,6 @@ Partial Public Class EMR_GrowthChart
             'Visit Line Height
             vlHt.AppendLine("<dataset seriesName='Height' renderAs='Line' color='" & strHeightColor & "' showValues='0' parentYAxis='S' anchorBorderColor='" & strHeightColor & "' anchorRadius='2' anchorBorderThickness='2'>")
 
-            Dim dtDefineSetting As New DataTable
-
-            dtDefineSetting = dtDefaultValue.Select("", "AgeMosDbl").CopyToDataTable
 
             ' With no reference rows, CopyToDataTable throws and the method returns an empty
             ' string.

@@ -261,8 +261,6 @@ Partial Class EMR_GrowthChart
             ' from the reference curves drawn in sex_color.
             patient_series.AppendLine("<dataset seriesName='Height' renderAs='Line' color='" & patient_color & "' showValues='0' parentYAxis='S' anchorBorderColor='" & patient_color & "' anchorRadius='2' anchorBorderThickness='2'>")
 
-            Dim dt1 As New DataTable
-            dt1 = dtValuesResult.Select("", "AgeMosDbl").CopyToDataTable
             ' CopyToDataTable throws on an empty source. When there are no reference rows for this
             ' sex and Type, the method logs and returns an empty string.
             For Each drr As Object In (From x In dtValuesResult.Select("", "AgeMosDbl")).CopyToDataTable.Rows
@@ -511,7 +509,7 @@ Partial Class EMR_GrowthChart
                                                            "startvalue='" & j & "' " & _
                                                            "color='" & sex_color & "' showOnTop='0' thickness='1' isTrendZone='2'/>")
                 trend_lines.AppendLine("<line displayvalue='" & j & " cm' " & "startvalue='" & j & "' color='" & sex_color & "' showOnTop='0' Thickness='1' isTrendZone='2' valueonright='1' showbelow='1' />")
-                trend_lines.AppendLine("<line displayvalue='" & Math.Round(Val(j * 0.3937), 0) & " in________' " & "startvalue='" & j & "' color='" & sex_color & "' showOnTop='1' Thickness='1'  isTrendZone='1'/>")
+                trend_lines.AppendLine("<line displayvalue='" & Math.Round(j * 0.3937, 0) & " in________' " & "startvalue='" & j & "' color='" & sex_color & "' showOnTop='1' Thickness='1'  isTrendZone='1'/>")
             Next
             trend_lines.AppendLine("</trendlines>")
 

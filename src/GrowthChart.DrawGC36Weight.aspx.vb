@@ -197,8 +197,6 @@ Partial Class EMR_GrowthChart
 
             sRetWeight.AppendLine("<dataset seriesName='Weight' renderAs='Line' color='" & sexColor & "' showValues='0' parentYAxis='S' anchorBorderColor='" & sexColor & "' anchorRadius='2' anchorBorderThickness='2'>")
 
-            Dim dtMerge As New DataTable
-            dtMerge = dtDefVal36.Select("", "AGEMOSDBL").CopyToDataTable
             For Each drRw As Object In dtDefVal36.Select("", "AGEMOSDBL").CopyToDataTable.Rows
                 ' Ages are rounded to whole months and compared with the last month emitted. Only
                 ' the first reference row of each month adds a category and points, which keeps

@@ -47,7 +47,7 @@ Partial Public Class EMR_GrowthChart
 
                     ' Each observation is dated on the 28th of its month, a day every month has,
                     ' so February converts like any other month.
-                    Gf.ConvertToDate(CStr(28) & "/" & row("mon") & "/" & row("yr"), datAge, "dd/MM/yyyy")
+                    Gf.ConvertToDate(28 & "/" & row("mon") & "/" & row("yr"), datAge, "dd/MM/yyyy")
 
 
                     Dim mons As Integer = (datAge.Year - RowDob.Year) * 12 + (datAge.Month - RowDob.Month)
@@ -238,8 +238,6 @@ Partial Public Class EMR_GrowthChart
                 sSET11.AppendLine("<dataset seriesName='Weight' renderAs='Line' color='" + sAnchorColor + "' showValues='0' parentYAxis='S' anchorBorderColor='" + sAnchorColor + "' anchorRadius='2' anchorBorderThickness='2'>")
 
 
-                Dim dtChart As DataTable = New DataTable
-                dtChart = dtDefaultValue.Select("", "AGEMOSDBL").CopyToDataTable()
 
                 For Each row As DataRow In dtDefaultValue.Select("", "AGEMOSDBL").CopyToDataTable().Rows
                     ' The reference table can hold several rows per whole month. Format "0#"
@@ -476,7 +474,7 @@ Partial Public Class EMR_GrowthChart
                 strTrendlines += "<line  displayvalue='" + CStr(i) + " kg' startvalue='" + CStr(i) + "' color='" + sColor + "' showOnTop='0' Thickness='1' isTrendZone='2' valueonright='1' showbelow='1' />"
                 ' A pound label is placed at the same kilogram height, using 2.2046 lb per kg
                 ' rounded to a whole pound. For example, 10 kg is labelled 22 lb.
-                strTrendlines += "<line displayvalue='" + CStr(Math.Round(Val(i * 2.2046))) + " lb________' startvalue='" + CStr(i) + "' color='" + sColor + "' showOnTop='0' thickness='1' isTrendZone='1'/>"
+                strTrendlines += "<line displayvalue='" + CStr(Math.Round(i * 2.2046)) + " lb________' startvalue='" + CStr(i) + "' color='" + sColor + "' showOnTop='0' thickness='1' isTrendZone='1'/>"
             Next
             strTrendlines += "</trendlines>"
             sOutput += strTrendlines

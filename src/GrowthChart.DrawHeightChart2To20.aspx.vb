@@ -22,7 +22,6 @@ Partial Class EMR_GrowthChart
         Dim dtPtMain As DataTable
         Dim dtChartTable As DataTable
         Dim dtPtHeight As DataTable
-        Dim dtChartData As DataTable
         Dim dtDefaultData As DataTable
         Dim pRow As DataRow
 
@@ -49,13 +48,11 @@ Partial Class EMR_GrowthChart
             col.DataType = System.Type.GetType("System.Double")
             dtPtHeight.Columns.Add(col)
 
-            Dim tmpAge As Double
             For Each heightRow As DataRow In dtPtHeight.Rows
                 ' Age is the reading's year minus the birth year, so month and day are ignored. A
                 ' height recorded in 2015 for a child born in 2010 counts as age 5, whatever the
                 ' birthday.
-                tmpAge = Val(heightRow("yr")) - PtDob.Year
-                heightRow("AgeYr") = tmpAge
+                heightRow("AgeYr") = Val(heightRow("yr")) - PtDob.Year
             Next
 
             dtChartTable = New DataTable
@@ -73,7 +70,7 @@ Partial Class EMR_GrowthChart
 
                 ' When more than one height falls in the same age year, only the first match is
                 ' plotted.
-                row = dtPtHeight.Select("AgeYr =" & CStr(i), "").FirstOrDefault
+                row = dtPtHeight.Select("AgeYr =" & i, "").FirstOrDefault
                 If Not IsNothing(row) Then
                     pRow("Val") = Val(row("height"))
                 Else
@@ -250,7 +247,7 @@ Partial Class EMR_GrowthChart
                 trendStr += "<line displayvalue='" & i & " cm' startvalue='" & i & "' color='" & chartColor & "' showOnTop='1' Thickness='1'  isTrendZone='1' />"
                 trendStr += "<line displayvalue='" & i & " cm' startvalue='" & i & "' color='" & chartColor & "' showOnTop='1' Thickness='1'  isTrendZone='1' valueonright='1' showbelow='1' />"
                 ' 1 cm is taken as 0.3937 in, so 100 cm is labelled 39 in.
-                trendStr += "<line displayvalue='" & Math.Round(Val(i * 0.3937), 0) & " in________' startvalue='" & i & "' color='" & chartColor & "' showOnTop='1' Thickness='1'  isTrendZone='1'/>"
+                trendStr += "<line displayvalue='" & Math.Round(i * 0.3937, 0) & " in________' startvalue='" & i & "' color='" & chartColor & "' showOnTop='1' Thickness='1'  isTrendZone='1'/>"
             Next
             trendStr += "  </trendlines>"
 

@@ -24,7 +24,6 @@ Partial Class EMR_GrowthChart
             Dim dtPtDOB As New DataTable
 
             Dim ptDob1 As Date = New Date()
-            Dim strGraphCaption As String
             Dim gc As New DataTable
 
             dtPtDOB = obj.GetPatientDOBAndSex(Ptno)
@@ -47,13 +46,11 @@ Partial Class EMR_GrowthChart
             gc.Columns.Add(colAgeYr)
             If Not gc Is Nothing AndAlso gc.Rows.Count > 0 Then
                 For Each dr As DataRow In gc.Rows
-                    Dim ageYears As Double
 
                     ' Age is the calendar-year difference, not completed years. For example, a
                     ' birth date of 15/11/2015 and a measurement year of 2020 give AgeYr 5,
                     ' although the child is still 4 then.
-                    ageYears = Val(dr("yr")) - ptDob1.Year ' comaparsion of yr base
-                    dr("AgeYr") = ageYears
+                    dr("AgeYr") = Val(dr("yr")) - ptDob1.Year
                 Next
             End If
             Dim gcActual As New DataTable
@@ -322,7 +319,7 @@ Partial Class EMR_GrowthChart
                 trendLine = trendLine & "<line displayvalue='" & temp & " cm' startvalue='" & temp & "' color='" & colorDefine & "' showOnTop='1' Thickness='1'  isTrendZone='1' valueonright='1' showbelow='1' />"
                 ' A value of 0.3937 inches per centimetre is used, so 150 cm gives 59.055, which
                 ' rounds to 59 in.
-                trendLine = trendLine & "<line displayvalue='" & Math.Round(Val(temp * 0.3937), 0) & " in________' startvalue='" & temp & "' color='" & colorDefine & "' showOnTop='1' Thickness='1'  isTrendZone='1'/>"
+                trendLine = trendLine & "<line displayvalue='" & Math.Round(temp * 0.3937, 0) & " in________' startvalue='" & temp & "' color='" & colorDefine & "' showOnTop='1' Thickness='1'  isTrendZone='1'/>"
             Next
             trendLine = trendLine & "  </trendlines>"
             strTable = strTable + trendLine
@@ -343,9 +340,7 @@ Partial Class EMR_GrowthChart
             strTable += chartStyles
             strTable += "</graph>"
 
-            strGraphCaption = strTable.ToString
-
-            Return strGraphCaption
+            Return strTable
         Catch ex As Exception
             ' On any exception, the error is logged with the request URL and an empty string is
             ' returned instead of chart XML.

@@ -35,8 +35,7 @@ Partial Class EMR_GrowthChart
             For Each drRow As DataRow In dtWeightData.Rows
                 ' Age is the calendar-year difference, not exact age. A reading in year 2015 for a
                 ' child born in 2010 counts as 5 whatever the months.
-                Dim _age As Double = Val(drRow("yr")) - dobLookup.Year
-                drRow("AgeYr") = _age
+                drRow("AgeYr") = Val(drRow("yr")) - dobLookup.Year
             Next
             dtPrg = New DataTable
             Dim ColAgeMo As DataColumn = New DataColumn("AgeMosDbl")
@@ -218,7 +217,7 @@ Partial Class EMR_GrowthChart
                 chartTrendline = chartTrendline & "<line  displayvalue='" & iCounter & " kg' startvalue='" & iCounter & "' color='" + _Strcolor + "' showOnTop='0' thickness='1' isTrendZone='1'/>"
                 ' Pounds are kg × 2.2046 rounded. For example, 5 kg gives 11.023, shown as 11, and
                 ' 25 kg gives 55.115, shown as 55.
-                chartTrendline = chartTrendline & "<line displayvalue='" & Math.Round(Val(iCounter * 2.2046)) & " lb________' startvalue='" & iCounter & "' color='" + _Strcolor + "' showOnTop='0' thickness='1' isTrendZone='1'/>"
+                chartTrendline = chartTrendline & "<line displayvalue='" & Math.Round(iCounter * 2.2046) & " lb________' startvalue='" & iCounter & "' color='" + _Strcolor + "' showOnTop='0' thickness='1' isTrendZone='1'/>"
                 chartTrendline = chartTrendline & "<line  displayvalue='" & iCounter & " kg' startvalue='" & iCounter & "' color='" + _Strcolor + "' showOnTop='0' Thickness='1' isTrendZone='1' valueonright='1' showbelow='1' />"
             Next
             chartTrendline = chartTrendline & "  </trendlines>"

@@ -42,12 +42,10 @@ Partial Class EMR_GrowthChart
                 ' below runs under the same check, so the two checks must stay together.
                 dt2to20yearPats.Columns.Add(colAge)
                 For Each row As DataRow In dt2to20yearPats.Rows
-                    Dim Age As Double
                     If Not IsDBNull(row("yr")) Then
                         ' Age is the difference in calendar years, ignoring month and day. A
                         ' weight from the year the child turns 7 gives 7 even before the birthday.
-                        Age = Val(row("yr")) - dtDOB.Year
-                        row("AgeYr") = Age
+                        row("AgeYr") = Val(row("yr")) - dtDOB.Year
                     End If
                 Next
             End If
@@ -266,7 +264,7 @@ Partial Class EMR_GrowthChart
                 trendlines &= "<line  displayvalue='" & K & " kg' startvalue='" & K & "' color='" & strColor & "' showOnTop='0' thickness='1' isTrendZone='1'/>"
                 ' 1 kg = 2.2046 lb, rounded to whole pounds. For example, 5 kg gives 11 lb and 50
                 ' kg gives 110 lb.
-                trendlines &= "<line displayvalue='" & Val(Math.Round((K * 2.2046))) & " lb________' startvalue='" & K & "' color='" & strColor & "' showOnTop='0' thickness='1' isTrendZone='1'/>"
+                trendlines &= "<line displayvalue='" & Math.Round(K * 2.2046) & " lb________' startvalue='" & K & "' color='" & strColor & "' showOnTop='0' thickness='1' isTrendZone='1'/>"
                 trendlines &= "<line  displayvalue='" & K & " kg' startvalue='" & K & "' color='" & strColor & "' showOnTop='0' Thickness='1' isTrendZone='1' valueonright='1' showbelow='1' />"
             Next
             trendlines += "  </trendlines>"

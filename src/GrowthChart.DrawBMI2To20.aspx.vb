@@ -102,7 +102,7 @@ Partial Class EMR_GrowthChart
             If MinValue < yAxisMinValue And MinValue <> 0 Then
                 ' For example, a min of 9 gives 9/2 = 4.5, which rounds to 4, then 4*2-2 = 6. The
                 ' bound stays even and below the lowest reading, and never drops under 0.
-                yAxisMinValue = Convert.ToInt32(MinValue / 2) * 2 - 2
+                yAxisMinValue = Convert.ToInt32(MinValue / ValueAxis) * ValueAxis - ValueAxis
                 If yAxisMinValue < 0 Then
                     yAxisMinValue = 0
                 End If
@@ -112,7 +112,7 @@ Partial Class EMR_GrowthChart
                 ' For example, a max of 37 gives 18.5, which rounds to 18, then 36+2 = 38. A max
                 ' of 39 gives 20, then 42. Even bounds keep the step-2 trend lines on whole even
                 ' values.
-                yAxisMaxValue = Convert.ToInt32(MaxValue / 2) * 2 + 2
+                yAxisMaxValue = Convert.ToInt32(MaxValue / ValueAxis) * ValueAxis + ValueAxis
             End If
             Dim strXMLedit As String = ""
             Dim strTrend As String = ""

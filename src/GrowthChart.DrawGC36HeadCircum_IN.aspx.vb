@@ -139,7 +139,7 @@ Partial Class EMR_GrowthChart
             ' number at least 2 below it. Convert.ToInt32 rounds halves to even, so a minimum of
             ' 27 gives 13.5 → 14 → 28 − 2 = 26.
             If _minHC < _MinYaxis And Not _minHC = 0 Then
-                _MinYaxis = Convert.ToInt32(_minHC / 2) * 2 - 2
+                _MinYaxis = Convert.ToInt32(_minHC / _YaxisInterval) * _YaxisInterval - _YaxisInterval
                 ' For a minimum of 1, 0.5 rounds to 0 and gives −2, which is clamped here.
                 If _MinYaxis < 0 Then
                     _MinYaxis = 0
@@ -148,7 +148,7 @@ Partial Class EMR_GrowthChart
             ' For example, a maximum of 63 gives 31.5 → 32 → 64 + 2 = 66. Both bounds stay even,
             ' so the 2 cm grid lines fall on even values.
             If _maxHC > _MaxYaxis Then
-                _MaxYaxis = Convert.ToInt32(_maxHC / 2) * 2 + 2
+                _MaxYaxis = Convert.ToInt32(_maxHC / _YaxisInterval) * _YaxisInterval + _YaxisInterval
             End If
 
             For Each _drDefault As DataRow In dtDefault.Rows

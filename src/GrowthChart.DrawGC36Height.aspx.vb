@@ -126,14 +126,14 @@ Partial Public Class EMR_GrowthChart
                 ' Convert.ToInt32 rounds half to even before snapping to a multiple of 5, with one
                 ' extra step of margin. For example, minY 43 gives 8.6, which rounds to 9, then
                 ' 45-5=40. The floor is 0.
-                minY1 = Convert.ToInt32(minY / 5) * 5 - 5
+                minY1 = Convert.ToInt32(minY / YInter) * YInter - YInter
                 If (minY1) < 0 Then
                     minY1 = 0
                 End If
             End If
             If maxY > maxY1 Then
                 ' For example, maxY 98 gives 19.6, which rounds to 20, then 100+5=105.
-                maxY1 = Convert.ToInt32(maxY / 5) * 5 + 5
+                maxY1 = Convert.ToInt32(maxY / YInter) * YInter + YInter
             End If
 
 

@@ -139,7 +139,7 @@ Partial Class EMR_GrowthChart
                 ' minVal / 5 is a Double and Convert.ToInt32 rounds it to the nearest integer, so
                 ' the bound is a multiple of 5 less 5. For example, 33 gives 6.6 → 7 → 30, and 32
                 ' gives 6.4 → 6 → 25. The result never goes below 0.
-                YMinValue = Convert.ToInt32(minVal / 5) * 5 - 5
+                YMinValue = Convert.ToInt32(minVal / YIntervals) * YIntervals - YIntervals
                 If YMinValue < 0 Then
                     YMinValue = 0
                 End If
@@ -149,7 +149,7 @@ Partial Class EMR_GrowthChart
                 ' The same rounding works upward: 108 gives 21.6 → 22 → 115, and 107 gives 21.4 →
                 ' 21 → 110. Both bounds stay multiples of 5, so the 5 cm trendline loop ends
                 ' exactly on YMaxValue.
-                YMaxValue = Convert.ToInt32(maxVal / 5) * 5 + 5
+                YMaxValue = Convert.ToInt32(maxVal / YIntervals) * YIntervals + YIntervals
             End If
 
             ' AgeMos is copied into a Double column so that the sort on AgeMosDbl orders ages

@@ -125,14 +125,14 @@ Partial Class EMR_GrowthChart
             If rangeMin < yAxisMinValue And rangeMin <> 0 Then
                 ' The bound is rounded to the nearest 5 and then dropped one step. For example, 72
                 ' gives 14.4, which rounds to 14, times 5 is 70, minus 5 is 65.
-                yAxisMinValue = Convert.ToInt32(rangeMin / 5) * 5 - 5
+                yAxisMinValue = Convert.ToInt32(rangeMin / yAxisStep) * yAxisStep - yAxisStep
                 If yAxisMinValue < 0 Then yAxisMinValue = 0
             End If
 
             If rangeMax > yAxisMaxValue Then
                 ' This rounds to the nearest 5 and adds one step. For example, 203 gives 40.6,
                 ' which rounds to 41, times 5 is 205, plus 5 is 210.
-                yAxisMaxValue = Convert.ToInt32(rangeMax / 5) * 5 + 5
+                yAxisMaxValue = Convert.ToInt32(rangeMax / yAxisStep) * yAxisStep + yAxisStep
             End If
 
             Dim trendStr As String = ""

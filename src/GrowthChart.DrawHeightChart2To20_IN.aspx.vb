@@ -120,7 +120,7 @@ Partial Class EMR_GrowthChart
             Dim maxy As Integer = 200
             Dim grid As Integer = 5
             If minVal < miny And minVal <> 0 Then
-                miny = (Convert.ToInt32(minVal / 5) * 5) - 5
+                miny = (Convert.ToInt32(minVal / grid) * grid) - grid
                 If miny < 0 Then
                     miny = 0
                 End If
@@ -128,7 +128,7 @@ Partial Class EMR_GrowthChart
             If maxVal > maxy Then
                 ' For example, 203 / 5 = 40.6, which rounds to 41, giving 205 + 5 = 210. The axis
                 ' range is only ever widened beyond the 75–200 default, never narrowed.
-                maxy = (Convert.ToInt32(maxVal / 5) * 5) + 5
+                maxy = (Convert.ToInt32(maxVal / grid) * grid) + grid
             End If
 
             Dim trendLine As String = ""

@@ -93,7 +93,7 @@ Partial Class EMR_GrowthChart
             ' of 5 strictly above Max. For example, 123 gives 123/5 = 24.6, which rounds to 25, so
             ' 25*5 + 5 = 130. Likewise 112 gives 22, so 115.
             If Max > DefaultMax Then
-                DefaultMax = Convert.ToInt32(Max / 5) * 5 + 5
+                DefaultMax = Convert.ToInt32(Max / DefaultInterval) * DefaultInterval + DefaultInterval
 
             End If
 

@@ -123,7 +123,7 @@ Partial Class EMR_GrowthChart
                 ' Rounds to the nearest multiple of 5 and adds 5, so the top always clears maxval
                 ' by at least 2.5 and lands on a grid step. For example, 112 gives 22.4, then 22,
                 ' then 115; 123 gives 24.6, then 25, then 130.
-                maxScale = Convert.ToInt32(maxval / 5) * 5 + 5
+                maxScale = Convert.ToInt32(maxval / SpaceBetweenLines) * SpaceBetweenLines + SpaceBetweenLines
             End If
             Dim PreAgeMonth As Integer = -1
 
